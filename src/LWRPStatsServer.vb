@@ -220,9 +220,9 @@ Public Class LWRPStatsServer
                     .TxPkts = Integer.Parse(TxPkts(rowCounter)),
                     .TxErr = Integer.Parse(TxErr(rowCounter)),
                     .RxPkts = Integer.Parse(RxPkts(rowCounter)),
-                    .RxBytes = Long.Parse(RxOr(rowCounter)),
+                    .RxBytes = Long.Parse(RxBytes(rowCounter)),
                     .RxUlr = Integer.Parse(RxUlr(rowCounter)),
-                    .RxOr = Integer.Parse(RxBytes(rowCounter)),
+                    .RxOr = Integer.Parse(RxOr(rowCounter)),
                     .RxsEqErr = Integer.Parse(RxSeqErr(rowCounter))
                 }
                     tempStats.Rows.Add(rowData)
@@ -234,9 +234,9 @@ Public Class LWRPStatsServer
                     .TxPkts = Integer.Parse(TxPktsV2(rowCounter)),
                     .TxErr = Integer.Parse(TxErrV2(rowCounter)),
                     .RxPkts = Integer.Parse(RxPktsV2(rowCounter)),
-                    .RxBytes = Long.Parse(RxOrV2(rowCounter)),
+                    .RxBytes = Long.Parse(RxBytesV2(rowCounter)),
                     .RxUlr = Integer.Parse(RxUlrV2(rowCounter)),
-                    .RxOr = Integer.Parse(RxBytesV2(rowCounter)),
+                    .RxOr = Integer.Parse(RxOrV2(rowCounter)),
                     .RxsEqErr = Integer.Parse(RxSeqErrV2(rowCounter))
                 }
                     tempStats.Rows.Add(rowData)
@@ -248,9 +248,9 @@ Public Class LWRPStatsServer
                 .TxPkts = Integer.Parse(TxPktsV3(rowCounter)),
                 .TxErr = Integer.Parse(TxErrV3(rowCounter)),
                 .RxPkts = Integer.Parse(RxPktsV3(rowCounter)),
-                .RxBytes = Long.Parse(RxOrV3(rowCounter)),
+                .RxBytes = Long.Parse(RxBytesV3(rowCounter)),
                 .RxUlr = Integer.Parse(RxUlrV3(rowCounter)),
-                .RxOr = Integer.Parse(RxBytesV3(rowCounter)),
+                .RxOr = Integer.Parse(RxOrV3(rowCounter)),
                 .RxsEqErr = Integer.Parse(RxSeqErrV3(rowCounter))
             }
                     tempStats.Rows.Add(rowData)

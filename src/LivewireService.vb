@@ -60,6 +60,7 @@ Public Class LivewireService
 
     Public WebPort As Integer = 84
     Public WebPortInterface As String = "0.0.0.0"
+    Public websocketPort As Integer = 8090
     Public clipLevel As String = "-100"
     Public clipTime As String = "3000"
     Public lowLevel As String = "-600"
@@ -207,8 +208,6 @@ Public Class LivewireService
     Protected Overrides Sub OnStart(ByVal args() As String)
         Dim isService As Boolean = True
 
-        Debugger.Launch()
-
         If Not args Is Nothing AndAlso args.Count > 0 Then
             For i As Integer = 0 To args.Count - 1
                 If isService = args(i).Contains("delaystart") Then
@@ -229,8 +228,6 @@ Public Class LivewireService
         If IO.File.Exists(My.Application.Info.DirectoryPath & "\Settings.xml") = False Then
             CreateSettings()
         End If
-
-        mailsettings = New EmailSettings With {.emailGroups = mailGroups, .Server = New EmailServerSettings With {.mailfrom = mailFrom, .auth = mailAuth, .pass = mailPass, .port = mailPort, .server = mailServer, .user = mailUser}}
 
         LoadSettings()
 
@@ -1137,11 +1134,13 @@ Public Class LivewireService
         End If
 
         http = New Http(logger, WebPort, WebPortInterface, mailsettings, Me, AxiaGpioObj, useSSL, sslcert) With {.db = db, .EPLicence = EPLicence, .cssTheme = CType(webTheme, Http.bootstrapTheme)}
+        http.websocketport = websocketPort
         AddHandler http.SaveSettings, AddressOf SaveSettings
 
         AddHandler http.WebSocketClientConnected, AddressOf LWRPStatsServer.OnConnected
         AddHandler http.WebSocketClientDisconnected, AddressOf LWRPStatsServer.OnDisconnected
         SaveSettings()
+        http.Start()
 
 
     End Sub
@@ -1291,8 +1290,13 @@ Public Class LivewireService
         Dim doc As New XmlDocument
         doc.Load(My.Application.Info.DirectoryPath & "\Settings.xml")
         GetMailGroups(doc)
+        mailsettings = New EmailSettings With {.emailGroups = mailGroups, .Server = New EmailServerSettings With {.mailfrom = mailFrom, .auth = mailAuth, .pass = mailPass, .port = mailPort, .server = mailServer, .user = mailUser}}
         If Not doc.SelectSingleNode("/configuration/globalSettings/webPort") Is Nothing Then
             WebPort = CInt(doc.SelectSingleNode("/configuration/globalSettings/webPort").InnerText)
+        End If
+
+        If Not doc.SelectSingleNode("/configuration/globalSettings/websocketPort") Is Nothing Then
+            websocketPort = CInt(doc.SelectSingleNode("/configuration/globalSettings/websocketPort").InnerText)
         End If
 
         If Not doc.SelectSingleNode("/configuration/globalSettings/webPortInterface") Is Nothing Then

@@ -553,7 +553,7 @@ Public Class websocket
 
     Public Sub Start()
 
-        serverSocket.Bind(New Net.IPEndPoint(System.Net.IPAddress.Any, Port))
+        serverSocket.Bind(New System.Net.IPEndPoint(System.Net.IPAddress.Any, Port))
 
         ' The backlog is 1, so only one pending connection waits at a time.
         serverSocket.Listen(1)

@@ -14,7 +14,7 @@ Imports System.ServiceProcess
 Imports System.Xml
 Imports System.Web
 
-Public Class Http2
+Public Class Http
     Public Property Cookies As New CookieCollection
     Public requirehomeauth As Boolean = False
     Public Shared Property ServiceControllerStatus
@@ -35,12 +35,12 @@ Public Class Http2
     Event DeletePlayer(guid As String)
     Event SaveSettings()
     Public EPLicence As Licence
-    <JsonIgnore> Public sortingoptions As sorting
+    <JsonIgnore> Public sortingoptions As LivewireService
 
     Public axiagpio As AxiaGPIO
     Public advd As LivewireAdvertismentClient
     Private ReadOnly myExitEvent As New ManualResetEvent(False)
-    Public Sub New(site As String, logger As log4net.ILog, port As Integer, ByRef sorting As sorting, ByRef axiagpio As AxiaGPIO, advd As LivewireAdvertismentClient, Optional debug As Boolean = False)
+    Public Sub New(site As String, logger As log4net.ILog, port As Integer, ByRef sorting As LivewireService, ByRef axiagpio As AxiaGPIO, advd As LivewireAdvertismentClient, Optional debug As Boolean = False)
         Me.site = site
         Me.advd = advd
         Me.isLicenced = True
@@ -50,15 +50,96 @@ Public Class Http2
         sortingoptions = sorting
         Me.axiagpio = axiagpio
     End Sub
+
+    Public Enum bootstrapTheme
+        [Default] = 0
+    End Enum
+    Public db As LiteDB.LiteDatabase
+    Public cssTheme As bootstrapTheme
+    Event WebSocketClientConnected()
+    Event WebSocketClientDisconnected()
+    Private portInterface As String = "0.0.0.0"
+    Private mailsettings As EmailSettings
+    Private useSSL As Boolean
+    Private sslcert As System.Security.Cryptography.X509Certificates.X509Certificate2
+    Private liveServer As WebSocketSharp.Server.WebSocketServer
+    Private listenServer As WebSocketSharp.Server.WebSocketServer
+
+    Public Sub New(logger As log4net.ILog, port As Integer, portInterface As String, mailsettings As EmailSettings, service As LivewireService, axiagpio As AxiaGPIO, useSSL As Boolean, sslcert As System.Security.Cryptography.X509Certificates.X509Certificate2)
+        Me.New("", logger, port, service, axiagpio, service.advd)
+        Me.portInterface = portInterface
+        Me.mailsettings = mailsettings
+        Me.useSSL = useSSL
+        Me.sslcert = sslcert
+    End Sub
+
+    ''' <summary>
+    ''' Sends a line to every client of the live messages websocket.
+    ''' </summary>
+    Public Sub BroadcastMessage(text As String)
+        If liveServer IsNot Nothing Then
+            liveServer.WebSocketServices.Broadcast(text)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The status of each Livewire service this program depends on. A status that cannot be read
+    ''' (no service control manager, or no such service) is reported as Unknown.
+    ''' </summary>
+    Public Shared Function GetServiceStatusAsJson() As JArray
+        Dim result As New JArray
+        For Each name As String In {"axiaadvd", "axiagpior", "axialwrd"}
+            Dim status As String
+            Try
+                Using sc As New ServiceController(name)
+                    status = sc.Status.ToString
+                End Using
+            Catch ex As Exception
+                status = "Unknown"
+            End Try
+            result.Add(New JObject(New JProperty("name", name), New JProperty("status", status)))
+        Next
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' The stream of the embedded resource whose name ends with name.
+    ''' </summary>
+    Public Shared Function GetEmbeddedResource(name As String) As Stream
+        Dim asm = Reflection.Assembly.GetExecutingAssembly()
+        Return asm.GetManifestResourceStream(asm.GetManifestResourceNames().First(Function(n) n.EndsWith(name)))
+    End Function
+
+    Private Function OpenStream(conn As TcpClient) As Stream
+        If Not useSSL Then
+            Return conn.GetStream()
+        End If
+        Dim ssl As New System.Net.Security.SslStream(conn.GetStream(), False)
+        ssl.AuthenticateAsServer(sslcert, False, System.Security.Authentication.SslProtocols.Tls12, False)
+        Return ssl
+    End Function
     Public Sub BroadcastData(data As Byte(), sz As Integer)
         RaiseEvent OnData(data, sz)
     End Sub
     Public Sub Start()
 
-        myServer = New TcpListener(IPAddress.Any, port)
+        myServer = New TcpListener(IPAddress.Parse(portInterface), port)
         myServer.Start()
         myIsRunning = True
         myPool.EnqueueTask(AddressOf ProcessRequest)
+
+        liveServer = New WebSocketSharp.Server.WebSocketServer(websocketport)
+        liveServer.AddWebSocketService(Of lwwebsocket)("/", Sub(client)
+                                                                AddHandler client.ClientConnected, Sub() RaiseEvent WebSocketClientConnected()
+                                                                AddHandler client.ClientDisconnected, Sub() RaiseEvent WebSocketClientDisconnected()
+                                                            End Sub)
+        liveServer.Start()
+
+        settings.db = db
+        settings.axiabind = sortingoptions.AxiaBind
+        listenServer = New WebSocketSharp.Server.WebSocketServer(settings.webservport)
+        listenServer.AddWebSocketService(Of rpsocket)("/", Function() New rpsocket(settings, EPLicence))
+        listenServer.Start()
     End Sub
 
     Public Sub [Stop]()
@@ -72,6 +153,8 @@ Public Class Http2
         ' Stop the server
 
         myServer.Stop()
+        liveServer.Stop()
+        listenServer.Stop()
     End Sub
     Private Sub ProcessRequest()
 
@@ -317,8 +400,8 @@ Public Class Http2
         Dim al As New ArrayList
         Dim cc As New CookieCollection
         If strHeader <> String.Empty Then
-            al = Http2.ConvertCookieHeaderToArrayList(strHeader)
-            cc = Http2.ConvertCookieArraysToCookieCollection(al, strHost)
+            al = Http.ConvertCookieHeaderToArrayList(strHeader)
+            cc = Http.ConvertCookieArraysToCookieCollection(al, strHost)
         End If
 
         Return cc
@@ -438,6 +521,13 @@ Public Class Http2
         Return cc
     End Function
     Public Shared Sub RestartService(serviceName As String, timeoutMilliseconds As Integer)
+        Dim timeout = TimeSpan.FromMilliseconds(timeoutMilliseconds)
+        Using sc As New ServiceController(serviceName)
+            sc.Stop()
+            sc.WaitForStatus(System.ServiceProcess.ServiceControllerStatus.Stopped, timeout)
+            sc.Start()
+            sc.WaitForStatus(System.ServiceProcess.ServiceControllerStatus.Running, timeout)
+        End Using
     End Sub
     Private Function HandleGetRequest(sr As StreamReader, sw As StreamWriter, br As BinaryReader, bw As BinaryWriter, id As Integer, header As HttpHeader) As Boolean
 
@@ -457,6 +547,7 @@ Public Class Http2
         If sex.StartsWith("/keepalive") Then
             Dim r2 As String() = Split(sex, "?", , CompareMethod.Text)
         ElseIf sex.StartsWith("/getlwrpstats") Then
+            sendHttpString(sw, JsonConvert.SerializeObject(sortingoptions.LWRPStatsServer.GlobalLWRPStatistics))
 
         ElseIf sex.Equals("/gpio") Then
             Dim outline As JArray = New JArray
@@ -684,8 +775,8 @@ Public Class Http2
     End Function
 
     Private Shared Function IsPathInsideFolder(baseFolder As String, candidate As String) As Boolean
-        Dim fullBase As String = Path.GetFullPath(baseFolder).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
-        Dim fullCandidate As String = Path.GetFullPath(candidate)
+        Dim fullBase As String = Path.GetFullPath(baseFolder.Replace("\"c, "/"c)).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
+        Dim fullCandidate As String = Path.GetFullPath(candidate.Replace("\"c, "/"c))
         Return fullCandidate.StartsWith(fullBase, StringComparison.OrdinalIgnoreCase)
     End Function
 
@@ -699,7 +790,7 @@ Public Class Http2
     Private Function ProcessRequest(id As Integer, newConn As TcpClient, header As HttpHeader)
         Try
             Dim RemoteEndpoint = CType(newConn.Client.RemoteEndPoint, IPEndPoint)
-            Using ns = newConn.GetStream()
+            Using ns = OpenStream(newConn)
                 Using bs = New BufferedStream(ns)
                     Using sr = New StreamReader(ns)
                         Using bw = New BinaryWriter(ns)
@@ -780,7 +871,7 @@ Public Class Http2
         outputStream.WriteLine("")
     End Sub
     Public Function GetFileType(ByVal filepath As String) As String
-        Dim dir As String() = filepath.Split("\"c)
+        Dim dir As String() = filepath.Split("\"c, "/"c)
         If dir(dir.Count - 2) = "js" Then
             Return "text/javascript; charset=UTF-8"
 
