@@ -84,6 +84,7 @@ Public Class LivewireAdvertismentClient
             ListenThread = New Threading.Thread(AddressOf BeginListen)
             ' The multicast listener runs at the lowest thread priority.
             ListenThread.Priority = Threading.ThreadPriority.Lowest
+            ListenThread.IsBackground = True
             ListenThread.Start()
 
         Catch ex As Exception

@@ -317,11 +317,11 @@ Public Class Helpers
     Public Shared Function GetLogs()
         Dim output As New List(Of String)
 
-        ' Throws if the Logs folder does not exist. Names are returned relative to it, in reverse
+        ' Throws if the logs folder does not exist. Names are returned relative to it, in reverse
         ' of GetFiles order.
-        Dim logs() As String = IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory & "\Logs")
+        Dim logs() As String = IO.Directory.GetFiles(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "logs"))
         For i As Integer = 0 To logs.Count - 1
-            output.Add(logs(i).Replace(AppDomain.CurrentDomain.BaseDirectory & "\Logs\", ""))
+            output.Add(IO.Path.GetFileName(logs(i)))
         Next
         output.Reverse()
         Return output

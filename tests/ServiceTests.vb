@@ -1,0 +1,110 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+
+''' <summary>
+''' Starts the service through its own OnStart, as the service control manager does.
+''' </summary>
+Public Class StartableService
+    Inherits LivewireService
+
+    Public Sub StartService(ParamArray args As String())
+        OnStart(args)
+    End Sub
+
+    Public Sub StopService()
+        OnStop()
+    End Sub
+End Class
+
+Public Class ServiceTests
+    Private Shared ReadOnly Base As String = AppDomain.CurrentDomain.BaseDirectory
+
+    Private Shared Function WaitFor(check As Func(Of Boolean), Optional seconds As Integer = 10) As Boolean
+        Dim deadline = DateTime.UtcNow.AddSeconds(seconds)
+        Do Until check()
+            If DateTime.UtcNow > deadline Then Return False
+            Thread.Sleep(100)
+        Loop
+        Return True
+    End Function
+
+    Private Shared Function Request(method As String, path As String, Optional body As String = "", Optional auth As String = Nothing) As String
+        Using client As New TcpClient("127.0.0.1", 80)
+            Dim stream = client.GetStream()
+            Dim text = method & " " & path & " HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf &
+                If(auth Is Nothing, "", "Authorization: Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(auth)) & vbCrLf) &
+                "Content-Length: " & body.Length & vbCrLf & vbCrLf & body
+            Dim data = Encoding.ASCII.GetBytes(text)
+            stream.Write(data, 0, data.Length)
+            Return New StreamReader(stream).ReadToEnd()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub StartMirrorsTheDeviceAndServesTheApi()
+        ' A device on the LWRP port that answers the service's first commands.
+        Dim device As New TcpListener(IPAddress.Loopback, 93)
+        device.Start()
+        Dim received As New StringBuilder
+        Dim deviceThread As New Thread(Sub()
+                                           Using client = device.AcceptTcpClient()
+                                               Dim stream = client.GetStream()
+                                               Dim reply = Encoding.ASCII.GetBytes("VER LWRP:1.4 SYSV:2.0 NSRC:1/0 NDST:1 NGPI:1 NGPO:1" & vbCrLf & "SRC 1 PSNM:""Studio A"" RTPE:1 RTPA:""239.192.0.1"" INGN:0 NCHN:2 RTPP:240 TXTO:0" & vbCrLf & "GPI 1 hhlhh" & vbCrLf)
+                                               stream.Write(reply, 0, reply.Length)
+                                               Dim buffer(4095) As Byte
+                                               Do
+                                                   Dim count = stream.Read(buffer, 0, buffer.Length)
+                                                   If count <= 0 Then Exit Do
+                                                   SyncLock received
+                                                       received.Append(Encoding.ASCII.GetString(buffer, 0, count))
+                                                   End SyncLock
+                                               Loop
+                                           End Using
+                                       End Sub) With {.IsBackground = True}
+        deviceThread.Start()
+
+        Dim service As New StartableService
+        service.StartService("/delaystart=0")
+        Try
+            Assert.True(Directory.GetFiles(Path.Combine(Base, "logs")).Length > 0)
+            Assert.True(File.Exists(Path.Combine(Base, "Settings.xml")))
+            Assert.Equal(1, service.db.GetCollection(Of lwuser)("users").Find(Function(u) u.Username.Equals("admin")).Count())
+
+            Assert.True(WaitFor(Function() service.gpilist.Count = 1 AndAlso service.srclist.Count = 1))
+            Assert.Equal("hhlhh", service.gpilist(0).pins)
+            Assert.Equal("Studio A", service.srclist(0).name)
+            Assert.True(WaitFor(Function()
+                                    SyncLock received
+                                        Return received.ToString.Contains("LVL ICH 1 CLIP.LEVEL:-50")
+                                    End SyncLock
+                                End Function))
+
+            Assert.True(WaitFor(Function() service.http IsNot Nothing))
+            Dim settings As String = Nothing
+            Assert.True(WaitFor(Function()
+                                    Try
+                                        settings = Request("GET", "/getsettings")
+                                        Return True
+                                    Catch ex As SocketException
+                                        Return False
+                                    End Try
+                                End Function))
+            Assert.StartsWith("HTTP/1.0 200", settings)
+            Assert.Contains("""webSocketPort"": 8090", settings)
+            Assert.Contains("Studio A", Request("GET", "/getlwrpdata"))
+
+            Assert.StartsWith("HTTP/1.1 401", Request("POST", "/lwrpcmd", "command=SRC 1 PSNM:""X"""))
+            Assert.StartsWith("HTTP/1.0 200", Request("POST", "/lwrpcmd", "command=SRC 1 PSNM:""Studio B""", "admin:"))
+            Assert.True(WaitFor(Function()
+                                    SyncLock received
+                                        Return received.ToString.Contains("SRC 1 PSNM:""Studio B""")
+                                    End SyncLock
+                                End Function))
+        Finally
+            Try : service.StopService() : Catch : End Try
+            device.Stop()
+        End Try
+    End Sub
+End Class
