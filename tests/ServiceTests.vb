@@ -65,11 +65,32 @@ Public Class ServiceTests
                                        End Sub) With {.IsBackground = True}
         deviceThread.Start()
 
+        ' Settings.xml naming a local mail server and a mail group of two addresses.
+        File.WriteAllText(Path.Combine(Base, "Settings.xml"),
+            "<configuration><globalSettings><password>x</password><websocketPort>8090</websocketPort><webPort>80</webPort>" &
+            "<clipLevel>-50</clipLevel><clipTime>1000</clipTime><lowLevel>-800</lowLevel><lowTime>1000</lowTime><mailServer>127.0.0.1</mailServer>" &
+            "<mailFrom>service@example.com</mailFrom><mailGroups><mailGroup><name>ops</name><guid>g1</guid><addresss>" &
+            "<address>a@example.com</address><address>b@example.com</address></addresss></mailGroup></mailGroups></globalSettings></configuration>")
+        Dim smtp = netDumbster.smtp.SimpleSmtpServer.Start(25)
+
         Dim service As New StartableService
         service.StartService("/delaystart=0")
         Try
             Assert.True(Directory.GetFiles(Path.Combine(Base, "logs")).Length > 0)
-            Assert.True(File.Exists(Path.Combine(Base, "Settings.xml")))
+            Dim xml As New Xml.XmlDocument
+            xml.Load(Path.Combine(Base, "Settings.xml"))
+            Assert.Equal("127.0.0.1", xml.SelectSingleNode("/configuration/globalSettings/mailServer").InnerText)
+            Assert.Equal("b@example.com", service.mailGroups.Single().address(1))
+            Assert.Equal("25", service.mailPort)
+
+            ' A notice of the grace period's daily check reaches both addresses.
+            service.EPLicence.graceTimerElapsed(Nothing, EventArgs.Empty)
+            Assert.True(WaitFor(Function() smtp.ReceivedEmailCount = 1))
+            Dim mail = smtp.ReceivedEmail.Single()
+            Assert.Equal(2, mail.ToAddresses.Length)
+            Assert.Contains("Grace Period Enabled", mail.Data)
+            smtp.Dispose()
+            Assert.NotEqual("Email Sent Succesfully", Helpers.TestEmail(New EmailSettings With {.Server = New EmailServerSettings With {.server = "127.0.0.1", .mailfrom = "s@example.com"}}, service.mailGroups.Single()))
             Assert.Equal(1, service.db.GetCollection(Of lwuser)("users").Find(Function(u) u.Username.Equals("admin")).Count())
 
             Assert.True(WaitFor(Function() service.gpilist.Count = 1 AndAlso service.srclist.Count = 1))
