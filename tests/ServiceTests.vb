@@ -72,6 +72,7 @@ Public Class ServiceTests
             "<mailFrom>service@example.com</mailFrom><mailGroups><mailGroup><name>ops</name><guid>g1</guid><addresss>" &
             "<address>a@example.com</address><address>b@example.com</address></addresss></mailGroup></mailGroups></globalSettings></configuration>")
         Dim smtp = netDumbster.smtp.SimpleSmtpServer.Start(25)
+        PasswordHash.EncodeConfig("{""239.192.0.2"":""locked""}")
 
         Dim service As New StartableService
         service.StartService("/delaystart=0")
@@ -123,6 +124,26 @@ Public Class ServiceTests
                                         Return received.ToString.Contains("SRC 1 PSNM:""Studio B""")
                                     End SyncLock
                                 End Function))
+
+            ' A full advertisement of a terminal with two sources, sent to the unicast port.
+            Dim source = Function(n As Integer) New CMsgPacket("SRC" & n, New Object(,) {{"dPSID", n}, {"dFSID", Common.EncodeIp(IPAddress.Parse("239.192.0." & n))}, {"dBSID", 0}, {"bvPSNM", Encoding.ASCII.GetBytes("Mic " & n)}, {"bFAST", 1}})
+            Dim terminal As New CMsgPacket("TERM", New Object(,) {{"dADVV", 1}, {"wHWID", 77}, {"wNUMS", 2}, {"dINIP", Common.EncodeIp(IPAddress.Loopback)}, {"wUDPC", 4000}, {"bvATRN", Encoding.ASCII.GetBytes("Node A")}})
+            Dim advert As New CMsgPacket("NEST", New Object(,) {{"bADVT", 1}, {"mTERM", terminal}, {"mS001", source(1)}, {"mS002", source(2)}})
+            Dim packet = New RUDPPacket(3, 0, 2, 7, 1, 0, 0, 0, advert.ToBytes()).ToBytes()
+            Using udp As New UdpClient()
+                udp.Send(packet, packet.Length, "127.0.0.1", 4000)
+            End Using
+            Assert.True(WaitFor(Function() service.advd.Terminals.Count = 1))
+            Dim sources As Object = Request("GET", "/getsources")
+            sources = Newtonsoft.Json.Linq.JObject.Parse(sources.Substring(sources.IndexOf("{")))
+            Dim listed As Newtonsoft.Json.Linq.JArray = sources("devices")(0)("sources")
+            Assert.Equal("Node A", sources("devices")(0)("name").ToString)
+            Assert.Equal({"Mic 1", "Mic 2"}, listed.Select(Function(x) x("name").ToString).OrderBy(Function(x) x))
+            Assert.Equal("2", listed.Single(Function(x) x("name").ToString = "Mic 2")("sourcenumber").ToString)
+            Assert.True(CBool(listed.Single(Function(x) x("name").ToString = "Mic 2")("sourcelocked")))
+            Assert.False(CBool(listed.Single(Function(x) x("name").ToString = "Mic 1")("sourcelocked")))
+            Assert.Contains("""sourcelocked"": false", Request("GET", "/getsources", "", "admin:").Replace("Mic 1", ""))
+            Assert.DoesNotContain("""sourcelocked"": true", Request("GET", "/getsources", "", "admin:"))
         Finally
             Try : service.StopService() : Catch : End Try
             device.Stop()
