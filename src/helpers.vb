@@ -54,7 +54,8 @@ Public Class Helpers
             c.EnsureIndex(Function(x) x.SessionID)
             Dim cookie = c.Find(Function(x) x.SessionID.Equals(user.cookie("JSESSIONID").Value), 0, Int32.MaxValue)
             If Not cookie Is Nothing And cookie.Count > 0 Then
-                Dim luser = db.GetCollection(Of lwuser)("users").Find(Function(x) x.Username.Equals(cookie.ElementAtOrDefault(0).Username), 0, Int32.MaxValue)
+                Dim username As String = cookie.ElementAtOrDefault(0).Username
+                Dim luser = db.GetCollection(Of lwuser)("users").Find(Function(x) x.Username.Equals(username), 0, Int32.MaxValue)
                 If Not luser Is Nothing And luser.Count > 0 Then
                     Return luser(0)
                 End If
@@ -76,7 +77,8 @@ Public Class Helpers
             If Not cookies Is Nothing And cookies.Count > 0 Then
                 Dim u = db.GetCollection(Of lwuser)("users")
                 u.EnsureIndex(Function(x) x.Username)
-                Dim luser = u.Find(Function(x) x.Username.Equals(cookies.ElementAtOrDefault(0).Username), 0, Int32.MaxValue)
+                Dim username As String = cookies.ElementAtOrDefault(0).Username
+                Dim luser = u.Find(Function(x) x.Username.Equals(username), 0, Int32.MaxValue)
                 If Not luser Is Nothing And luser.Count > 0 Then
                     Return luser(0)
                 End If
