@@ -599,7 +599,7 @@ Public Class Http
             sex = sex.Replace("/getaudiofile?src=", "").Replace("guid=", "")
             Dim vals As String() = sex.Split("&"c)
             vals(0) = System.Uri.UnescapeDataString(vals(0))
-            Dim audioPath As String = AppDomain.CurrentDomain.BaseDirectory() & vals(2).Replace("type=", "") & "\" & vals(0)
+            Dim audioPath As String = AppDomain.CurrentDomain.BaseDirectory() & "\" & vals(2).Replace("type=", "") & "\" & vals(0)
             If IsPathInsideFolder(AppDomain.CurrentDomain.BaseDirectory(), audioPath) Then
                 sendBinaryFile(br, audioPath, bw, sw, False, "audio/wav")
             Else
