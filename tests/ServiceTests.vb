@@ -69,9 +69,11 @@ Public Class ServiceTests
         File.WriteAllText(Path.Combine(Base, "Settings.xml"),
             "<configuration><globalSettings><password>x</password><websocketPort>8090</websocketPort><webPort>80</webPort>" &
             "<clipLevel>-50</clipLevel><clipTime>1000</clipTime><lowLevel>-800</lowLevel><lowTime>1000</lowTime><mailServer>127.0.0.1</mailServer>" &
-            "<mailFrom>service@example.com</mailFrom><mailGroups><mailGroup><name>ops</name><guid>g1</guid><addresss>" &
+            "<mailFrom>service@example.com</mailFrom><syslogEnabled>true</syslogEnabled><syslogRemoteAddress>127.0.0.1</syslogRemoteAddress><syslogRemotePort>5514</syslogRemotePort><mailGroups><mailGroup><name>ops</name><guid>g1</guid><addresss>" &
             "<address>a@example.com</address><address>b@example.com</address></addresss></mailGroup></mailGroups></globalSettings></configuration>")
         Dim smtp = netDumbster.smtp.SimpleSmtpServer.Start(25)
+        Dim syslog As New UdpClient(New IPEndPoint(IPAddress.Loopback, 5514)) With {.EnableBroadcast = False}
+        syslog.Client.ReceiveTimeout = 5000
         PasswordHash.EncodeConfig("{""239.192.0.2"":""locked""}")
 
         Dim service As New StartableService
@@ -116,6 +118,11 @@ Public Class ServiceTests
             Assert.StartsWith("HTTP/1.0 200", settings)
             Assert.Contains("""webSocketPort"": 8090", settings)
             Assert.Contains("Studio A", Request("GET", "/getlwrpdata"))
+            Assert.Contains("<title>Livewire Web Service</title>", Request("GET", "/"))
+            Assert.StartsWith("HTTP/1.0 200", Request("GET", "/favicon.ico"))
+            Assert.Contains("LivewireWebServiceLogger", Request("GET", "/getlogs"))
+            Assert.Contains("{""Rows"":[]}", Request("GET", "/getlwrpstats"))
+            Assert.Contains("[", Encoding.ASCII.GetString(syslog.Receive(Nothing)))
 
             Assert.StartsWith("HTTP/1.1 401", Request("POST", "/lwrpcmd", "command=SRC 1 PSNM:""X"""))
             Assert.StartsWith("HTTP/1.0 200", Request("POST", "/lwrpcmd", "command=SRC 1 PSNM:""Studio B""", "admin:"))

@@ -7,7 +7,9 @@ dotnet build stubs/LwrpDevice/LwrpDevice.vbproj -nologo -v q
 dotnet build tests/LivewireWebService.Tests.vbproj -nologo -v q
 out=tests/bin/Debug/net48
 rm -rf "$out/logs" "$out/Settings.xml" "$out"/bdsserver*.db
-runner=$(find ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48 -name xunit.console.exe)
+# The runner is copied beside the tests, so that the service's base directory is that folder.
+cp ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.{console.exe,console.exe.config,runner.*.dll} "$out"/
+runner=xunit.console.exe
 results=$(pwd)/tests/results.xml
 cd "$out"
 MONO_IOMAP=all unshare -n sh -c "ip link set lo up; ip link set lo multicast on; ip route add 224.0.0.0/4 dev lo;
