@@ -59,7 +59,6 @@ Public Class Http
     Event WebSocketClientConnected()
     Event WebSocketClientDisconnected()
     Private portInterface As String = "0.0.0.0"
-    Private mailsettings As EmailSettings
     Private useSSL As Boolean
     Private sslcert As System.Security.Cryptography.X509Certificates.X509Certificate2
     Private liveServer As WebSocketSharp.Server.WebSocketServer
@@ -68,7 +67,6 @@ Public Class Http
     Public Sub New(logger As log4net.ILog, port As Integer, portInterface As String, mailsettings As EmailSettings, service As LivewireService, axiagpio As AxiaGPIO, useSSL As Boolean, sslcert As System.Security.Cryptography.X509Certificates.X509Certificate2)
         Me.New("", logger, port, service, axiagpio, service.advd)
         Me.portInterface = portInterface
-        Me.mailsettings = mailsettings
         Me.useSSL = useSSL
         Me.sslcert = sslcert
     End Sub

@@ -10,15 +10,6 @@ Public Class LwrpTests
         LivewireService.logger = log4net.LogManager.GetLogger("LwrpTests")
     End Sub
 
-    Private Shared Function WaitFor(check As Func(Of Boolean)) As Boolean
-        Dim deadline = DateTime.UtcNow.AddSeconds(10)
-        Do Until check()
-            If DateTime.UtcNow > deadline Then Return False
-            Thread.Sleep(50)
-        Loop
-        Return True
-    End Function
-
     <Fact>
     Public Sub HandlersTakeLinesSplitAcrossReads()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
@@ -39,7 +30,7 @@ Public Class LwrpTests
                 stream.Write(data, 0, data.Length)
                 Thread.Sleep(100)
             Next
-            Assert.True(WaitFor(Function() service.gpilist.Count = 1))
+            Assert.True(ServiceTests.WaitFor(Function() service.gpilist.Count = 1))
             Assert.Equal(4, service.AxiaGpioObj.nsrc)
             Assert.Equal(2, service.AxiaGpioObj.ndst)
             Assert.Equal("Studio A", service.srclist.Single().name)
@@ -54,7 +45,7 @@ Public Class LwrpTests
             Assert.Contains("LOGIN user", sent)
             Assert.Contains("ADD GPI", sent)
         End Using
-        Assert.True(WaitFor(Function() disconnected))
+        Assert.True(ServiceTests.WaitFor(Function() disconnected))
         listener.Stop()
     End Sub
 

@@ -21,8 +21,8 @@ End Class
 Public Class ServiceTests
     Private Shared ReadOnly Base As String = AppDomain.CurrentDomain.BaseDirectory
 
-    Private Shared Function WaitFor(check As Func(Of Boolean), Optional seconds As Integer = 10) As Boolean
-        Dim deadline = DateTime.UtcNow.AddSeconds(seconds)
+    Friend Shared Function WaitFor(check As Func(Of Boolean)) As Boolean
+        Dim deadline = DateTime.UtcNow.AddSeconds(10)
         Do Until check()
             If DateTime.UtcNow > deadline Then Return False
             Thread.Sleep(100)
