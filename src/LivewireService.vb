@@ -816,6 +816,7 @@ Public Class LivewireService
         advd.stop_receive = True
         advd.Dispose()
         advd = Nothing
+        db.Dispose()
 
     End Sub
 
@@ -1175,7 +1176,7 @@ Public Class LivewireService
         Dim client As New MailKit.Net.Smtp.SmtpClient
 
         Try
-            client.Connect(msg.server)
+            client.Connect(msg.server, CInt(msg.port))
             client.Send(msg.msg)
             client.Disconnect(True)
         Catch ex As Exception
@@ -1254,6 +1255,10 @@ Public Class LivewireService
         logger.Debug(JsonConvert.SerializeObject(tlli.HWID).ToString)
         logger.Debug(JsonConvert.SerializeObject(tlli.MyLicense).ToString)
 
+        Dim doc As New XmlDocument
+        doc.Load(My.Application.Info.DirectoryPath & "\Settings.xml")
+        GetMailGroups(doc)
+        mailsettings = New EmailSettings With {.emailGroups = mailGroups, .Server = New EmailServerSettings With {.mailfrom = mailFrom, .auth = mailAuth, .pass = mailPass, .port = mailPort, .server = mailServer, .user = mailUser}}
         EPLicence = New Licence(logger, db)
         AddHandler EPLicence.sendEmail, Sub(subject As String, msgbody As String)
                                             SendMail(subject, Helpers.BuildNotificationBody(msgbody, "Broadcast Delay Service", WebPort))
@@ -1287,10 +1292,6 @@ Public Class LivewireService
         End If
 
 
-        Dim doc As New XmlDocument
-        doc.Load(My.Application.Info.DirectoryPath & "\Settings.xml")
-        GetMailGroups(doc)
-        mailsettings = New EmailSettings With {.emailGroups = mailGroups, .Server = New EmailServerSettings With {.mailfrom = mailFrom, .auth = mailAuth, .pass = mailPass, .port = mailPort, .server = mailServer, .user = mailUser}}
         If Not doc.SelectSingleNode("/configuration/globalSettings/webPort") Is Nothing Then
             WebPort = CInt(doc.SelectSingleNode("/configuration/globalSettings/webPort").InnerText)
         End If
@@ -1380,7 +1381,7 @@ Public Class LivewireService
             Try
                 Dim colcert As LiteDB.LiteCollection(Of sslcertificates) = db.GetCollection(Of sslcertificates)("sslcertificates")
                 colcert.EnsureIndex(Function(x) x._guid)
-                Dim findadmin As sslcertificates = colcert.FindOne(Function(x) x._guid = sslCertPath)
+                Dim findadmin As sslcertificates = colcert.FindOne(Function(x) x._guid.Equals(sslCertPath))
                 If Not IsNothing(findadmin) Then
                     Dim filepath = System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "cert", findadmin.Filename)
                     clientCertificate = New X509Certificate2(filepath, PasswordHash.Decode(findadmin.Password))

@@ -1,6 +1,6 @@
 ' Stand-in for the MulticastReceiver library, which no registry serves. It joins a multicast group
-' on a local address and port, raises DataReceived2 with each datagram, and repacks Livewire's
-' 24-bit big-endian samples into little-endian samples.
+' on a local address and port, raises DataReceived2 with each datagram sent to that group, and
+' repacks Livewire's 24-bit big-endian samples into little-endian samples.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
@@ -13,6 +13,8 @@ Public Class MulticastReceiver
     Private group As IPAddress
     Private localAddress As IPAddress
 
+    Private Declare Function setsockopt Lib "libc" (socket As IntPtr, level As Integer, name As Integer, ByRef value As Integer, length As Integer) As Integer
+
     Public Sub New(datagramSize As Integer)
         Me.datagramSize = datagramSize
     End Sub
@@ -20,6 +22,8 @@ Public Class MulticastReceiver
     Public Sub Connect(group As String, port As Integer, reuseAddress As Boolean, localAddress As IPAddress)
         Me.localAddress = localAddress
         socket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, reuseAddress)
+        ' Linux's IP_MULTICAST_ALL (49) off: the socket, bound to the port, gets only the groups it joined.
+        setsockopt(socket.Handle, SocketOptionLevel.IP, 49, 0, 4)
         socket.Bind(New IPEndPoint(IPAddress.Any, port))
         UpdateMcast(group)
         Dim reader As New Thread(AddressOf Receive) With {.IsBackground = True}

@@ -30,9 +30,14 @@ Public Class ServiceTests
         Return True
     End Function
 
-    Private Shared Function Request(method As String, path As String, Optional body As String = "", Optional auth As String = Nothing) As String
+    Private Shared Function Request(method As String, path As String, Optional body As String = "", Optional auth As String = Nothing, Optional secure As Boolean = False) As String
         Using client As New TcpClient("127.0.0.1", 80)
-            Dim stream = client.GetStream()
+            Dim stream As Stream = client.GetStream()
+            If secure Then
+                Dim ssl As New Net.Security.SslStream(stream, False, Function(sender, certificate, chain, errors) certificate.Subject = "CN=localhost")
+                ssl.AuthenticateAsClient("localhost")
+                stream = ssl
+            End If
             Dim text = method & " " & path & " HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf &
                 If(auth Is Nothing, "", "Authorization: Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(auth)) & vbCrLf) &
                 "Content-Length: " & body.Length & vbCrLf & vbCrLf & body
@@ -40,6 +45,22 @@ Public Class ServiceTests
             stream.Write(data, 0, data.Length)
             Return New StreamReader(stream).ReadToEnd()
         End Using
+    End Function
+
+    ''' <summary>
+    ''' Waits for the web server that the service starts on its own thread, and returns its answer.
+    ''' </summary>
+    Private Shared Function FirstResponse(path As String, Optional secure As Boolean = False) As String
+        Dim response As String = Nothing
+        Assert.True(WaitFor(Function()
+                                Try
+                                    response = Request("GET", path, secure:=secure)
+                                    Return True
+                                Catch ex As Exception
+                                    Return False
+                                End Try
+                            End Function))
+        Return response
     End Function
 
     <Fact>
@@ -60,6 +81,11 @@ Public Class ServiceTests
                                                    SyncLock received
                                                        received.Append(Encoding.ASCII.GetString(buffer, 0, count))
                                                    End SyncLock
+                                                   ' The device reports a renamed source, as a real one does.
+                                                   If Encoding.ASCII.GetString(buffer, 0, count).Contains("Studio B") Then
+                                                       Dim report = Encoding.ASCII.GetBytes("SRC 1 PSNM:""Studio B""" & vbCrLf)
+                                                       stream.Write(report, 0, report.Length)
+                                                   End If
                                                Loop
                                            End Using
                                        End Sub) With {.IsBackground = True}
@@ -67,11 +93,11 @@ Public Class ServiceTests
 
         ' Settings.xml naming a local mail server and a mail group of two addresses.
         File.WriteAllText(Path.Combine(Base, "Settings.xml"),
-            "<configuration><globalSettings><password>x</password><websocketPort>8090</websocketPort><webPort>80</webPort>" &
-            "<clipLevel>-50</clipLevel><clipTime>1000</clipTime><lowLevel>-800</lowLevel><lowTime>1000</lowTime><mailServer>127.0.0.1</mailServer>" &
+            "<configuration><globalSettings><password>" & PasswordHash.Encode("old") & "</password><websocketPort>8090</websocketPort><webPort>80</webPort>" &
+            "<clipLevel>-50</clipLevel><clipTime>1000</clipTime><lowLevel>-800</lowLevel><lowTime>1000</lowTime><mailServer>127.0.0.1</mailServer><mailPort>2525</mailPort>" &
             "<mailFrom>service@example.com</mailFrom><syslogEnabled>true</syslogEnabled><syslogRemoteAddress>127.0.0.1</syslogRemoteAddress><syslogRemotePort>5514</syslogRemotePort><mailGroups><mailGroup><name>ops</name><guid>g1</guid><addresss>" &
             "<address>a@example.com</address><address>b@example.com</address></addresss></mailGroup></mailGroups></globalSettings></configuration>")
-        Dim smtp = netDumbster.smtp.SimpleSmtpServer.Start(25)
+        Dim smtp = netDumbster.smtp.SimpleSmtpServer.Start(2525)
         Dim syslog As New UdpClient(New IPEndPoint(IPAddress.Loopback, 5514)) With {.EnableBroadcast = False}
         syslog.Client.ReceiveTimeout = 5000
         PasswordHash.EncodeConfig("{""239.192.0.2"":""locked""}")
@@ -84,14 +110,12 @@ Public Class ServiceTests
             xml.Load(Path.Combine(Base, "Settings.xml"))
             Assert.Equal("127.0.0.1", xml.SelectSingleNode("/configuration/globalSettings/mailServer").InnerText)
             Assert.Equal("b@example.com", service.mailGroups.Single().address(1))
-            Assert.Equal("25", service.mailPort)
+            Assert.Equal("2525", service.mailPort)
 
-            ' A notice of the grace period's daily check reaches both addresses.
-            service.EPLicence.graceTimerElapsed(Nothing, EventArgs.Empty)
-            Assert.True(WaitFor(Function() smtp.ReceivedEmailCount = 1))
-            Dim mail = smtp.ReceivedEmail.Single()
-            Assert.Equal(2, mail.ToAddresses.Length)
-            Assert.Contains("Grace Period Enabled", mail.Data)
+            ' The grace period's notices at start (enabled, and expired as no record is stored yet) reach both addresses through mailPort.
+            Assert.True(WaitFor(Function() smtp.ReceivedEmailCount = 2))
+            Assert.All(smtp.ReceivedEmail, Sub(mail) Assert.Equal(2, mail.ToAddresses.Length))
+            Assert.Contains(smtp.ReceivedEmail, Function(mail) mail.Data.Contains("Grace Period Enabled - Period Remaining - 30 Days"))
             smtp.Dispose()
             Assert.NotEqual("Email Sent Succesfully", Helpers.TestEmail(New EmailSettings With {.Server = New EmailServerSettings With {.server = "127.0.0.1", .mailfrom = "s@example.com"}}, service.mailGroups.Single()))
             Assert.Equal(1, service.db.GetCollection(Of lwuser)("users").Find(Function(u) u.Username.Equals("admin")).Count())
@@ -105,16 +129,7 @@ Public Class ServiceTests
                                     End SyncLock
                                 End Function))
 
-            Assert.True(WaitFor(Function() service.http IsNot Nothing))
-            Dim settings As String = Nothing
-            Assert.True(WaitFor(Function()
-                                    Try
-                                        settings = Request("GET", "/getsettings")
-                                        Return True
-                                    Catch ex As SocketException
-                                        Return False
-                                    End Try
-                                End Function))
+            Dim settings = FirstResponse("/getsettings")
             Assert.StartsWith("HTTP/1.0 200", settings)
             Assert.Contains("""webSocketPort"": 8090", settings)
             Assert.Contains("Studio A", Request("GET", "/getlwrpdata"))
@@ -124,13 +139,39 @@ Public Class ServiceTests
             Assert.Contains("{""Rows"":[]}", Request("GET", "/getlwrpstats"))
             Assert.Contains("[", Encoding.ASCII.GetString(syslog.Receive(Nothing)))
 
+            ' A command reaches the device, and its answer reaches a client of the live messages.
+            Dim live As New Net.WebSockets.ClientWebSocket
+            live.ConnectAsync(New Uri("ws://127.0.0.1:8090/"), CancellationToken.None).Wait()
             Assert.StartsWith("HTTP/1.1 401", Request("POST", "/lwrpcmd", "command=SRC 1 PSNM:""X"""))
-            Assert.StartsWith("HTTP/1.0 200", Request("POST", "/lwrpcmd", "command=SRC 1 PSNM:""Studio B""", "admin:"))
+            Assert.StartsWith("HTTP/1.0 200", Request("POST", "/lwrpcmd", "command=SRC 1 PSNM:""Studio B""", "admin:old"))
             Assert.True(WaitFor(Function()
                                     SyncLock received
                                         Return received.ToString.Contains("SRC 1 PSNM:""Studio B""")
                                     End SyncLock
                                 End Function))
+            Dim message As String
+            Do
+                message = Encoding.UTF8.GetString(StreamTests.Receive(live).Item2)
+            Loop Until message.Contains("Studio B")
+            Assert.Equal("{""axiamsg"":""SRC 1 PSNM:\""Studio B\""""}", message.Trim())
+
+            ' The new password by the old one: the new opens /lwrpcmd and the old no longer; a wrong old one is refused.
+            Assert.StartsWith("HTTP/1.0 404", Request("POST", "/updatecred", "[""new"",""wrong""]", "admin:old"))
+            Assert.StartsWith("HTTP/1.0 200", Request("POST", "/updatecred", "[""new"",""old""]", "admin:old"))
+            Assert.StartsWith("HTTP/1.1 401", Request("POST", "/lwrpcmd", "command=VER", "admin:old"))
+            Assert.StartsWith("HTTP/1.0 200", Request("POST", "/lwrpcmd", "command=VER", "admin:new"))
+            Assert.StartsWith("HTTP/1.1 400 Licensing server not available", Request("POST", "/serial", "[""ABC-123""]", "admin:new"))
+
+            ' File delivery: a file under DumpFiles, none outside the program's folder, a fill file deleted.
+            Directory.CreateDirectory(Path.Combine(Base, "DumpFiles"))
+            Directory.CreateDirectory(Path.Combine(Base, "fillfiles"))
+            File.WriteAllText(Path.Combine(Base, "DumpFiles", "a.wav"), "RIFF audio")
+            File.WriteAllText(Path.Combine(Base, "..", "outside.wav"), "outside")
+            File.WriteAllText(Path.Combine(Base, "fillfiles", "x.wav"), "fill")
+            Assert.EndsWith("RIFF audio", Request("GET", "/getaudiofile?src=a.wav&guid=&type=DumpFiles"))
+            Assert.StartsWith("HTTP/1.0 404", Request("GET", "/getaudiofile?src=../../outside.wav&guid=&type=DumpFiles"))
+            Request("DELETE", "/deletefile?file=x.wav")
+            Assert.False(File.Exists(Path.Combine(Base, "fillfiles", "x.wav")))
 
             ' A full advertisement of a terminal with two sources, sent to the unicast port.
             Dim source = Function(n As Integer) New CMsgPacket("SRC" & n, New Object(,) {{"dPSID", n}, {"dFSID", Common.EncodeIp(IPAddress.Parse("239.192.0." & n))}, {"dBSID", 0}, {"bvPSNM", Encoding.ASCII.GetBytes("Mic " & n)}, {"bFAST", 1}})
@@ -149,11 +190,45 @@ Public Class ServiceTests
             Assert.Equal("2", listed.Single(Function(x) x("name").ToString = "Mic 2")("sourcenumber").ToString)
             Assert.True(CBool(listed.Single(Function(x) x("name").ToString = "Mic 2")("sourcelocked")))
             Assert.False(CBool(listed.Single(Function(x) x("name").ToString = "Mic 1")("sourcelocked")))
-            Assert.Contains("""sourcelocked"": false", Request("GET", "/getsources", "", "admin:").Replace("Mic 1", ""))
-            Assert.DoesNotContain("""sourcelocked"": true", Request("GET", "/getsources", "", "admin:"))
+            Assert.Contains("""sourcelocked"": false", Request("GET", "/getsources", "", "admin:new").Replace("Mic 1", ""))
+            Assert.DoesNotContain("""sourcelocked"": true", Request("GET", "/getsources", "", "admin:new"))
         Finally
             Try : service.StopService() : Catch : End Try
             device.Stop()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub HttpsServesWithTheCertificateFileOrTheStoredOne()
+        Dim settings = "<configuration><globalSettings><password>x</password><webPort>80</webPort><clipLevel>-50</clipLevel><clipTime>1000</clipTime>" &
+            "<lowLevel>-800</lowLevel><lowTime>1000</lowTime><useSSL>True</useSSL><sslCertPath>{0}</sslCertPath><sslCertPass>secret</sslCertPass></globalSettings></configuration>"
+        ' sslCertPath naming a .pfx file.
+        File.WriteAllText(Path.Combine(Base, "Settings.xml"), String.Format(settings, Path.Combine(Base, "localhost.pfx")))
+        Dim service As New StartableService
+        service.StartService("/delaystart=0")
+        Try
+            Assert.StartsWith("HTTP/1.0 200", FirstResponse("/licence", True))
+        Finally
+            service.StopService()
+        End Try
+
+        ' sslCertPath naming the guid of a record of bdsserver.db, its file under cert/.
+        Dim record As New sslcertificates With {.Filename = "stored.pfx", .Password = PasswordHash.Encode("secret")}
+        Directory.CreateDirectory(Path.Combine(Base, "cert"))
+        File.Copy(Path.Combine(Base, "localhost.pfx"), Path.Combine(Base, "cert", "stored.pfx"), True)
+        Using db As New LiteDB.LiteDatabase(Path.Combine(Base, "bdsserver.db"))
+            db.GetCollection(Of sslcertificates)("sslcertificates").Insert(record)
+        End Using
+        File.WriteAllText(Path.Combine(Base, "Settings.xml"), String.Format(settings, record._guid))
+        service = New StartableService
+        service.StartService("/delaystart=0")
+        Try
+            Assert.StartsWith("HTTP/1.0 200", FirstResponse("/licence", True))
+        Finally
+            service.StopService()
+        End Try
+        Using db As New LiteDB.LiteDatabase(Path.Combine(Base, "bdsserver.db"))
+            Assert.True(db.GetCollection(Of sslcertificates)("sslcertificates").FindOne(Function(x) x._guid.Equals(record._guid)).isActive)
+        End Using
     End Sub
 End Class
