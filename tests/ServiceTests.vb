@@ -202,15 +202,19 @@ Public Class ServiceTests
     Public Sub HttpsServesWithTheCertificateFileOrTheStoredOne()
         Dim settings = "<configuration><globalSettings><password>x</password><webPort>80</webPort><clipLevel>-50</clipLevel><clipTime>1000</clipTime>" &
             "<lowLevel>-800</lowLevel><lowTime>1000</lowTime><useSSL>True</useSSL><sslCertPath>{0}</sslCertPath><sslCertPass>secret</sslCertPass></globalSettings></configuration>"
+        ' The service started with that sslCertPath answers over TLS with the test's certificate.
+        Dim serves = Sub(certPath As String)
+                         File.WriteAllText(Path.Combine(Base, "Settings.xml"), String.Format(settings, certPath))
+                         Dim service As New StartableService
+                         service.StartService("/delaystart=0")
+                         Try
+                             Assert.StartsWith("HTTP/1.0 200", FirstResponse("/licence", True))
+                         Finally
+                             service.StopService()
+                         End Try
+                     End Sub
         ' sslCertPath naming a .pfx file.
-        File.WriteAllText(Path.Combine(Base, "Settings.xml"), String.Format(settings, Path.Combine(Base, "localhost.pfx")))
-        Dim service As New StartableService
-        service.StartService("/delaystart=0")
-        Try
-            Assert.StartsWith("HTTP/1.0 200", FirstResponse("/licence", True))
-        Finally
-            service.StopService()
-        End Try
+        serves(Path.Combine(Base, "localhost.pfx"))
 
         ' sslCertPath naming the guid of a record of bdsserver.db, its file under cert/.
         Dim record As New sslcertificates With {.Filename = "stored.pfx", .Password = PasswordHash.Encode("secret")}
@@ -219,14 +223,7 @@ Public Class ServiceTests
         Using db As New LiteDB.LiteDatabase(Path.Combine(Base, "bdsserver.db"))
             db.GetCollection(Of sslcertificates)("sslcertificates").Insert(record)
         End Using
-        File.WriteAllText(Path.Combine(Base, "Settings.xml"), String.Format(settings, record._guid))
-        service = New StartableService
-        service.StartService("/delaystart=0")
-        Try
-            Assert.StartsWith("HTTP/1.0 200", FirstResponse("/licence", True))
-        Finally
-            service.StopService()
-        End Try
+        serves(record._guid)
         Using db As New LiteDB.LiteDatabase(Path.Combine(Base, "bdsserver.db"))
             Assert.True(db.GetCollection(Of sslcertificates)("sslcertificates").FindOne(Function(x) x._guid.Equals(record._guid)).isActive)
         End Using
