@@ -1134,8 +1134,7 @@ Public Class LivewireService
             useSSL = True
         End If
 
-        http = New Http(logger, WebPort, WebPortInterface, mailsettings, Me, AxiaGpioObj, useSSL, sslcert) With {.db = db, .EPLicence = EPLicence, .cssTheme = CType(webTheme, Http.bootstrapTheme)}
-        http.websocketport = websocketPort
+        http = New Http(logger, WebPort, WebPortInterface, mailsettings, Me, AxiaGpioObj, useSSL, sslcert) With {.db = db, .EPLicence = EPLicence, .cssTheme = CType(webTheme, Http.bootstrapTheme), .websocketport = websocketPort}
         AddHandler http.SaveSettings, AddressOf SaveSettings
 
         AddHandler http.WebSocketClientConnected, AddressOf LWRPStatsServer.OnConnected

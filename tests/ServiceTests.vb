@@ -78,11 +78,12 @@ Public Class ServiceTests
                                                Do
                                                    Dim count = stream.Read(buffer, 0, buffer.Length)
                                                    If count <= 0 Then Exit Do
+                                                   Dim command = Encoding.ASCII.GetString(buffer, 0, count)
                                                    SyncLock received
-                                                       received.Append(Encoding.ASCII.GetString(buffer, 0, count))
+                                                       received.Append(command)
                                                    End SyncLock
                                                    ' The device reports a renamed source, as a real one does.
-                                                   If Encoding.ASCII.GetString(buffer, 0, count).Contains("Studio B") Then
+                                                   If command.Contains("Studio B") Then
                                                        Dim report = Encoding.ASCII.GetBytes("SRC 1 PSNM:""Studio B""" & vbCrLf)
                                                        stream.Write(report, 0, report.Length)
                                                    End If
