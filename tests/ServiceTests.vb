@@ -107,9 +107,6 @@ Public Class ServiceTests
         service.StartService("/delaystart=0")
         Try
             Assert.True(Directory.GetFiles(Path.Combine(Base, "logs")).Length > 0)
-            Dim xml As New Xml.XmlDocument
-            xml.Load(Path.Combine(Base, "Settings.xml"))
-            Assert.Equal("127.0.0.1", xml.SelectSingleNode("/configuration/globalSettings/mailServer").InnerText)
             Assert.Equal("b@example.com", service.mailGroups.Single().address(1))
             Assert.Equal("2525", service.mailPort)
 
@@ -131,6 +128,10 @@ Public Class ServiceTests
                                 End Function))
 
             Dim settings = FirstResponse("/getsettings")
+            ' The web server answers once the service has rewritten Settings.xml.
+            Dim xml As New Xml.XmlDocument
+            xml.Load(Path.Combine(Base, "Settings.xml"))
+            Assert.Equal("127.0.0.1", xml.SelectSingleNode("/configuration/globalSettings/mailServer").InnerText)
             Assert.StartsWith("HTTP/1.0 200", settings)
             Assert.Contains("""webSocketPort"": 8090", settings)
             Assert.Contains("Studio A", Request("GET", "/getlwrpdata"))
