@@ -171,6 +171,10 @@ Public Class LivewireService
             logger.Info("Admin user already exists. Skipping insertion.")
         End If
 
+        ' LiteDB 5 maps a type on its first use and is not safe when two threads do that at once,
+        ' as two audio listeners opening together do; the sessions' type is mapped here first.
+        db.GetCollection(Of RPCookie)("cookies").EnsureIndex(Function(x) x.SessionID)
+
         logger.Info("LoadDatabase method completed.")
     End Sub
 
