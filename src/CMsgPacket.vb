@@ -149,6 +149,8 @@ Public Class CMsgPacket
                 Values.Add(tagName, cMsg)
             Else
                 If dataType = DataTypes.None Then
+                    ' The type byte stepped back over is read again; the tag has no value.
+                    bin.ReadByte()
                 Else
                     Values.Add(tagName, ReadValue(bin))
                 End If

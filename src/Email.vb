@@ -42,8 +42,7 @@ Public Class EmailMessagewithAttachment
     Public msg As MimeMessage = New MimeMessage()
     Public mailfrom As String = ""
     ''' <summary>
-    ''' Any exception, such as a missing audio file, is dropped, and msg keeps only what was set
-    ''' before it; a bad dumpaudio path leaves no body, subject or recipients.
+    ''' Any exception, such as a missing audio file, is passed on to the caller.
     ''' </summary>
     Public Sub New(server As String, port As String, sendto As List(Of String), sendfrom As String, body As String, subject As String, dumpaudio As String, onairaudio As String)
         Try
@@ -84,7 +83,7 @@ Public Class EmailMessagewithAttachment
                 msg.To.Add(New MailboxAddress("", sendto.Item(i)))
             Next
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub

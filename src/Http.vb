@@ -616,7 +616,7 @@ Public Class Http
       <title>Profanity Delay Dump File</title>
    </head>"
 
-            html += "<audio controls><source src=""" & "http://" + GetIPv4Address() + ":" + vals(3).Replace("socket=", "") + "/" & "getaudiofile?src=" & vals(0).Replace("/getaudiofiledump?src=", "") & "&guid=" & "''&type=DumpFiles"" type=""audio/mpeg"">Your browser does not support the audio element.</audio>"
+            html += "<audio controls><source src=""" & "http://" + GetIPv4Address() + ":" + WebUtility.HtmlEncode(vals(3).Replace("socket=", "")) + "/" & "getaudiofile?src=" & WebUtility.HtmlEncode(vals(0).Replace("/getaudiofiledump?src=", "")) & "&guid=" & "''&type=DumpFiles"" type=""audio/mpeg"">Your browser does not support the audio element.</audio>"
             html += vbCrLf & "</body></html>"
             sendHttpString(sw, html)
         ElseIf sex.Equals("/getlogs") Then
@@ -803,6 +803,8 @@ Public Class Http
                                             HandlePostRequest(sr, sw, br, bw, id, header, bs)
                                         ElseIf header.http_method.Equals("OPTIONS") Then
                                             SendOptionsHeader(sw)
+                                        ElseIf header.http_method.Equals("DELETE") AndAlso Not CheckAuth(header.httpHeaders("Authorization")) Then
+                                            writeUnAuth(sw)
                                         ElseIf header.http_method.Equals("DELETE") Then
                                             Dim worked As Boolean = ProcessDeleteRequest(header)
                                             If worked Then

@@ -141,10 +141,10 @@ Public Class LivewireAdvertismentClient
             If u.Client Is Nothing Then Exit Sub
             ' Pick up message
             Dim ep As IPEndPoint = Nothing
-            Dim dataBuffer As Byte() = u.EndReceive(ar, ep)
 
             Try
                 Try
+                    Dim dataBuffer As Byte() = u.EndReceive(ar, ep)
                     Dim udp_packet As New RUDPPacket(dataBuffer)
                     Try
                         Dim cmsg As CMsgPacket = CMsgPacket.GetCMsg(udp_packet.Data)
@@ -187,9 +187,9 @@ Public Class LivewireAdvertismentClient
 
                 End Try
             Finally
-                ' Receiving is re-armed in Finally, so one bad packet does not stop the port 4000
-                ' listener. After Close, EndReceive or BeginReceive throws
-                ' ObjectDisposedException, which ends the loop.
+                ' Receiving is re-armed in Finally, so one bad packet or failed receive does not stop
+                ' the port 4000 listener. After Close, BeginReceive throws ObjectDisposedException,
+                ' which ends the loop.
                 u.BeginReceive(AddressOf ReceiveMulticastCallback, u)
             End Try
         Catch ex As ObjectDisposedException

@@ -109,15 +109,18 @@ Public Class MultipartFormDataParser
 			Dim filename As String = filenameMatch.Groups("filename").Value.Trim()
 
 			' Get the Content-Type
-			Dim contentType As String = headers("Content-Type")
+			Dim contentType As String = If(headers.ContainsKey("Content-Type"), headers("Content-Type"), Nothing)
 
-			' Determine the start and length of the file data within the original byte array
-			Dim headerEnd As Integer = IndexOfCrlfCrlf(data, New Byte() {13, 10, 13, 10})
+			' Determine the start and length of the file data within the original byte array, from
+			' the place of this part's own header lines
+			Dim partStart As Integer = IndexOfCrlfCrlf(data, encoding.GetBytes(section.Substring(0, section.IndexOf(vbCrLf & vbCrLf))))
+			If partStart < 0 Then Return
+			Dim headerEnd As Integer = IndexOfCrlfCrlf(data, New Byte() {13, 10, 13, 10}, partStart)
 			If headerEnd < 0 Then Return
 			Dim startOfFileData As Integer = headerEnd + 4
 			' The end marker is CR LF followed by five '-' bytes. For example, a blank line at 100
 			' and a marker at 154 give data from 104 and 50 copied bytes.
-			Dim endOfFileData As Integer = IndexOfCrlfCrlf(data, New Byte() {13, 10, 45, 45, 45, 45, 45})
+			Dim endOfFileData As Integer = IndexOfCrlfCrlf(data, New Byte() {13, 10, 45, 45, 45, 45, 45}, startOfFileData)
 			If endOfFileData < startOfFileData OrElse endOfFileData > data.Length Then Return
 
 			' Extract file data as byte array
@@ -130,9 +133,9 @@ Public Class MultipartFormDataParser
 	End Sub
 
 
-	Public Function IndexOfCrlfCrlf(data As Byte(), crlf As Byte()) As Integer
+	Public Function IndexOfCrlfCrlf(data As Byte(), crlf As Byte(), Optional start As Integer = 0) As Integer
 		' The upper limit keeps i + j inside data; data shorter than the pattern returns -1.
-		For i As Integer = 0 To data.Length - crlf.Length
+		For i As Integer = start To data.Length - crlf.Length
 			Dim match As Boolean = True
 			For j As Integer = 0 To crlf.Length - 1
 				If data(i + j) <> crlf(j) Then

@@ -223,9 +223,9 @@ Public Class Helpers
         Dim taglen As Integer = tag.Length
         Dim startpos As Integer = msg.IndexOf(tag)
 
-        ' Only a space may follow the tag. Unlike the other readers, a tag at index 0 is accepted.
-        ' Example: tag "SRC" in "SRC 12 PSNM" gives "12".
-        If GetChar(msg, startpos + taglen + 1) = " " Then
+        ' Only a space may follow the tag. Unlike the other readers, a tag at index 0 is accepted;
+        ' a missing tag gives "". Example: tag "SRC" in "SRC 12 PSNM" gives "12".
+        If startpos >= 0 AndAlso GetChar(msg, startpos + taglen + 1) = " " Then
             Dim datastart As Integer = startpos + taglen + 2
             Dim datalen As Integer = 0
             Try

@@ -411,8 +411,11 @@ Public Class rpsocket
         Else
             Dispose()
         End If
+        ' A client without a live session is closed.
+        If Not isLoggedIn Then Context.WebSocket.Close()
     End Sub
     Protected Overrides Sub OnMessage(ByVal e As WebSocketSharp.MessageEventArgs)
+        If Not isLoggedIn Then Exit Sub
 
         Dim o As JObject = JsonConvert.DeserializeObject(e.Data)
         ' Properties are handled in the order they appear in the message, and unknown names are
@@ -561,7 +564,7 @@ Public Class websocket
 
     End Sub
     Public Sub StopServer()
-        For i = 0 To connectedSockets.Count - 1
+        For i = connectedSockets.Count - 1 To 0 Step -1
             Dim sock = connectedSockets(i)
             sock.Disconnect(False)
             sock.Dispose()
@@ -586,8 +589,8 @@ Public Class websocket
             End If
 
             If readyToRecieve Then
-                connectedSockets.Add(serverSocket)
                 clientsocket = serverSocket.EndAccept(result)
+                connectedSockets.Add(clientsocket)
                 Dim i As Integer = clientsocket.Receive(buffer)
                 request = Encoding.UTF8.GetString(buffer).Substring(0, i)
                 Console.WriteLine(request)

@@ -3,6 +3,8 @@ Public Class PacketTests
     Public Sub CMsgAndRudpPacketsReadWhatTheyWrite()
         Dim inner As New CMsgPacket("TERM", New Object(,) {{"wHWID", 77}, {"bvATRN", New Byte() {65, 66}}})
         Dim msg As New CMsgPacket("NEST", New Object(,) {{"bADVT", 1}, {"dINIP", -2}, {"sNAME", "Node"}, {"mTERM", inner}})
+        ' A tag without a value, read past to the tags after it.
+        msg.Values.Add("NONE", Nothing)
         msg.Values.Add("BUSY", 1234567890123L)
         Dim packet As New RUDPPacket(3, 0, 2, 7, 42, 0, 0, 0, msg.ToBytes())
 

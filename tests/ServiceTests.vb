@@ -164,7 +164,7 @@ Public Class ServiceTests
             Assert.StartsWith("HTTP/1.0 200", Request("POST", "/lwrpcmd", "command=VER", "admin:new"))
             Assert.StartsWith("HTTP/1.1 400 Licensing server not available", Request("POST", "/serial", "[""ABC-123""]", "admin:new"))
 
-            ' File delivery: a file under DumpFiles, none outside the program's folder, a fill file deleted.
+            ' File delivery: a file under DumpFiles and its page, none outside the program's folder, a fill file deleted with credentials alone.
             Directory.CreateDirectory(Path.Combine(Base, "DumpFiles"))
             Directory.CreateDirectory(Path.Combine(Base, "fillfiles"))
             File.WriteAllText(Path.Combine(Base, "DumpFiles", "a.wav"), "RIFF audio")
@@ -172,7 +172,10 @@ Public Class ServiceTests
             File.WriteAllText(Path.Combine(Base, "fillfiles", "x.wav"), "fill")
             Assert.EndsWith("RIFF audio", Request("GET", "/getaudiofile?src=a.wav&guid=&type=DumpFiles"))
             Assert.StartsWith("HTTP/1.0 404", Request("GET", "/getaudiofile?src=../../outside.wav&guid=&type=DumpFiles"))
-            Request("DELETE", "/deletefile?file=x.wav")
+            Assert.Contains("getaudiofile?src=Take &quot;1&quot;.wav&", Request("GET", "/getaudiofiledump?src=Take%20%221%22.wav&guid=&type=DumpFiles&socket=80"))
+            Assert.StartsWith("HTTP/1.1 401", Request("DELETE", "/deletefile?file=x.wav"))
+            Assert.True(File.Exists(Path.Combine(Base, "fillfiles", "x.wav")))
+            Request("DELETE", "/deletefile?file=x.wav", "", "admin:new")
             Assert.False(File.Exists(Path.Combine(Base, "fillfiles", "x.wav")))
 
             ' A full advertisement of a terminal with two sources, sent to the unicast port.

@@ -86,10 +86,11 @@ Public Class StreamTests
             Assert.True(low.Item2 > 10 * low.Item3, "440 Hz listener: " & low.Item2 & " at 440 Hz, " & low.Item3 & " at 1000 Hz")
             Assert.True(high.Item3 > 10 * high.Item2, "1000 Hz listener: " & high.Item2 & " at 440 Hz, " & high.Item3 & " at 1000 Hz")
 
-            ' A session at its expiry gets no frames and is marked expired.
+            ' A session at its expiry is closed and marked expired; so is one that isn't stored.
             Dim expired = Connect("old")
-            Assert.Throws(Of AggregateException)(Sub() Receive(expired))
+            Assert.Equal(WebSocketMessageType.Close, Receive(expired).Item1)
             Assert.True(cookies.FindOne(Function(c) c.SessionID.Equals("old")).isExpired)
+            Assert.Equal(WebSocketMessageType.Close, Receive(Connect("none")).Item1)
         Finally
             http.Stop()
         End Try
