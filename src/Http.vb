@@ -221,9 +221,8 @@ Public Class Http
                 Continue While
             End If
             If nextChar = -1 Then
-                ' Sleep Is the worst thing to do but there Is no good way to wait For more data
-                Threading.Thread.Sleep(1)
-                Continue While
+                ' The end of the stream: the client has closed the connection
+                Exit While
             End If
             data = data + Convert.ToChar(nextChar)
         End While
@@ -726,8 +725,8 @@ Public Class Http
             retval.Add(New JObject(New JProperty("dst", If(sortingoptions.dstlist IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.dstlist).ToString, "nodst"))))
             retval.Add(New JObject(New JProperty("lvlich", If(sortingoptions.lvlich IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.lvlich).ToString, "nolvlich"))))
             retval.Add(New JObject(New JProperty("lvloch", If(sortingoptions.lvloch IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.lvloch).ToString, "nolvloch"))))
-            retval.Add(New JObject(New JProperty("mtrich", If(sortingoptions.lvlich IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.mtrich).ToString, "nomtrich"))))
-            retval.Add(New JObject(New JProperty("mtroch", If(sortingoptions.lvloch IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.mtroch).ToString, "nomtroch"))))
+            retval.Add(New JObject(New JProperty("mtrich", If(sortingoptions.mtrich IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.mtrich).ToString, "nomtrich"))))
+            retval.Add(New JObject(New JProperty("mtroch", If(sortingoptions.mtroch IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.mtroch).ToString, "nomtroch"))))
 
             retval.Add(New JObject(New JProperty("setconfig", If(sortingoptions.setConfig IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.setConfig).ToString, "nomtroch"))))
             retval.Add(New JObject(New JProperty("ver", If(sortingoptions.AxiaGpioObj IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.AxiaGpioObj).ToString, "nover"))))
@@ -779,7 +778,7 @@ Public Class Http
     End Function
 
     Public Sub SendOptionsHeader(ByVal sw As System.IO.StreamWriter)
-        sw.WriteLine(" Http/ 1.1 204 No Content")
+        sw.WriteLine("HTTP/1.1 204 No Content")
         sw.WriteLine("Allow:  OPTIONS, GET, DELETE, POST")
         sw.WriteLine("x-ec - custom -error: 1")
         sw.WriteLine()

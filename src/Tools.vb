@@ -40,7 +40,7 @@ Public Class MultipartFormDataParser
 		Dim data As Byte() = ToByteArray(stream)
 		Dim contentBlock As String = encoding.GetString(data)
 		' The "--" prefix makes the split match delimiter lines. With no "boundary=" found, the
-		' body splits on every "--".
+		' boundary comes from the body's first line, and a body without one splits on every "--".
 		Dim boundary As String = "--" & GetBoundary(contentBlock)
 		' RemoveEmptyEntries drops the empty text before the first delimiter. The closing "--"
 		' remains as a part with no headers, and ProcessFormField's Try logs its failed lookup.
@@ -68,6 +68,7 @@ Public Class MultipartFormDataParser
 		If match.Success Then
 			Return match.Groups("boundary").Value.Trim()
 		End If
+		If content.StartsWith("--") AndAlso content.Contains(vbCrLf) Then Return content.Substring(2, content.IndexOf(vbCrLf) - 2)
 		Return String.Empty
 	End Function
 
@@ -118,9 +119,9 @@ Public Class MultipartFormDataParser
 			Dim headerEnd As Integer = IndexOfCrlfCrlf(data, New Byte() {13, 10, 13, 10}, partStart)
 			If headerEnd < 0 Then Return
 			Dim startOfFileData As Integer = headerEnd + 4
-			' The end marker is CR LF followed by five '-' bytes. For example, a blank line at 100
-			' and a marker at 154 give data from 104 and 50 copied bytes.
-			Dim endOfFileData As Integer = IndexOfCrlfCrlf(data, New Byte() {13, 10, 45, 45, 45, 45, 45}, startOfFileData)
+			' The end marker is CR LF followed by the two '-' bytes of the next delimiter. For example,
+			' a blank line at 100 and a marker at 154 give data from 104 and 50 copied bytes.
+			Dim endOfFileData As Integer = IndexOfCrlfCrlf(data, New Byte() {13, 10, 45, 45}, startOfFileData)
 			If endOfFileData < startOfFileData OrElse endOfFileData > data.Length Then Return
 
 			' Extract file data as byte array

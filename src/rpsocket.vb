@@ -396,7 +396,7 @@ Public Class rpsocket
                         AddMcastReciever(Context.QueryString("source"))
                     End If
 
-                    updateEncodingRate(Context.QueryString("encoderrate"))
+                    updateEncodingRate(If(Context.QueryString("encoderrate"), "64000"))
                     logger.Info("Exited after updating encoding rate.")
                 Else
                     logger.Info("Cookie has expired.")
@@ -622,8 +622,13 @@ Public Class websocket
                 Console.WriteLine("=====================")
             End If
 
-        Catch ex As SocketException
-            Throw ex
+        Catch ex As Exception
+            ' A reset or a request without the key ends this client, not the process.
+            Console.WriteLine("Connection failed: " & ex.Message)
+            If Not clientsocket Is Nothing Then
+                connectedSockets.Remove(clientsocket)
+                clientsocket.Close()
+            End If
         Finally
             If Not serverSocket Is Nothing Then
                 If serverSocket.IsBound Then

@@ -75,7 +75,7 @@ Public Class websocketControl
                 End If
 
                 'Get the data out of the stream
-                Dim _dataReceived As String = Encoding.UTF8.GetString(data).Substring(0, bytesRead)
+                Dim _dataReceived As String = Encoding.UTF8.GetString(data, 0, bytesRead)
 
                 If _dataReceived.Contains("HTTP/1.1") Then 'this is the handshake message
 
@@ -150,12 +150,13 @@ Public Class websocketControl
             Try
                 thisconnect._client.Close()
                 AllConnectedClients.Remove(thisconnect._clientIP)
-                whoDisconnected = _clientIP
+                whoDisconnected = thisconnect._clientIP
                 RaiseEvent whodiscon(whoDisconnected)
             Catch ex As Exception
 
             End Try
         Next
+        AllConnectedClientList.Clear()
     End Sub
     Public Sub disconnectConnected4010Client(ip As String, port As String)
         Dim i As Integer
@@ -165,7 +166,7 @@ Public Class websocketControl
                 thisconnect._client.Close()
                 AllConnectedClients.Remove(ip & ":" & port)
                 AllConnectedClientList.RemoveAt(i)
-                whoDisconnected = _clientIP
+                whoDisconnected = thisconnect.whoConnected
                 RaiseEvent whodiscon(whoDisconnected)
                 Exit For
             End If
@@ -232,7 +233,7 @@ Public Class websocketServer
             RaiseEvent RaiseFailure(port)
         End Try
 
-        listener.Stop()
+        listener?.Stop()
     End Sub
     Public Sub StopListening()
         listener.Stop()

@@ -28,12 +28,13 @@ Public Class HelpersTests
 
     <Fact>
     Public Sub MultipartParserGivesEachFilePartItsOwnBytes()
-        Dim body = String.Join(vbCrLf, "------Boundary7MA4", "Content-Disposition: form-data; name=""title""", "", "Show",
-                               "------Boundary7MA4", "Content-Disposition: form-data; name=""a""; filename=""a.wav""", "Content-Type: audio/wav", "", "AAAA",
-                               "------Boundary7MA4", "Content-Disposition: form-data; name=""b""; filename=""b.wav""", "", "BBBB", "------Boundary7MA4--", "")
+        ' The boundary, not given in the body, is read from its first line; a value may hold "--".
+        Dim body = String.Join(vbCrLf, "--Boundary7MA4", "Content-Disposition: form-data; name=""title""", "", "Rock -- Live",
+                               "--Boundary7MA4", "Content-Disposition: form-data; name=""a""; filename=""a.wav""", "Content-Type: audio/wav", "", "AAAA",
+                               "--Boundary7MA4", "Content-Disposition: form-data; name=""b""; filename=""b.wav""", "", "BBBB", "--Boundary7MA4--", "")
         Using parser As New MultipartFormDataParser
             parser.Parse(New MemoryStream(Text.Encoding.UTF8.GetBytes(body)), Text.Encoding.UTF8)
-            Assert.Equal("Show", parser.FormFields("title"))
+            Assert.Equal("Rock -- Live", parser.FormFields("title"))
             Assert.Equal({"AAAA", "BBBB"}, parser.Parts.Select(Function(p) Text.Encoding.UTF8.GetString(p.FileData)))
             Assert.Equal({"audio/wav", Nothing}, parser.Parts.Select(Function(p) p.ContentType))
         End Using

@@ -140,6 +140,13 @@ Public Class ServiceTests
             Assert.Contains("LivewireWebServiceLogger", Request("GET", "/getlogs"))
             Assert.Contains("{""Rows"":[]}", Request("GET", "/getlwrpstats"))
             Assert.Contains("[", Encoding.ASCII.GetString(syslog.Receive(Nothing)))
+            Assert.StartsWith("HTTP/1.1 204", Request("OPTIONS", "/gpio"))
+            ' A request line cut short by the client's close gets its answer.
+            Using client As New TcpClient("127.0.0.1", 80) With {.ReceiveTimeout = 5000}
+                client.GetStream().Write(Encoding.ASCII.GetBytes("GET /gpio"), 0, 9)
+                client.Client.Shutdown(SocketShutdown.Send)
+                Assert.StartsWith("HTTP/1.0 404", New StreamReader(client.GetStream()).ReadToEnd())
+            End Using
 
             ' A command reaches the device, and its answer reaches a client of the live messages.
             Dim live As New Net.WebSockets.ClientWebSocket

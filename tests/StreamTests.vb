@@ -11,11 +11,11 @@ Public Class StreamTests
         Return Tuple.Create(result.MessageType, buffer.Take(result.Count).ToArray())
     End Function
 
-    Private Shared Function Connect(session As String, Optional source As String = "239.192.0.1") As ClientWebSocket
+    Private Shared Function Connect(session As String, Optional source As String = "239.192.0.1", Optional rate As String = "&encoderrate=64000") As ClientWebSocket
         Dim socket As New ClientWebSocket
         socket.Options.Cookies = New CookieContainer
         socket.Options.Cookies.Add(New Uri("http://127.0.0.1:83/"), New Cookie("JSESSIONID", session))
-        socket.ConnectAsync(New Uri("ws://127.0.0.1:83/?source=" & source & "&encoderrate=64000"), CancellationToken.None).Wait()
+        socket.ConnectAsync(New Uri("ws://127.0.0.1:83/?source=" & source & rate), CancellationToken.None).Wait()
         Return socket
     End Function
 
@@ -85,6 +85,15 @@ Public Class StreamTests
             Assert.Contains("Source_Updated", low.Item1)
             Assert.True(low.Item2 > 10 * low.Item3, "440 Hz listener: " & low.Item2 & " at 440 Hz, " & low.Item3 & " at 1000 Hz")
             Assert.True(high.Item3 > 10 * high.Item2, "1000 Hz listener: " & high.Item2 & " at 440 Hz, " & high.Item3 & " at 1000 Hz")
+
+            ' Without an encoder rate in the query, the listener gets the default one.
+            Dim norate = Connect("live", rate:="")
+            Dim texts As New List(Of String)
+            Do Until texts.Count > 1 AndAlso texts(texts.Count - 2) = "Encoder_Updated"
+                Dim message = Receive(norate)
+                If message.Item1 = WebSocketMessageType.Text Then texts.Add(Text.Encoding.UTF8.GetString(message.Item2))
+            Loop
+            Assert.Equal("Encoder_Rate=64000", texts.Last())
 
             ' A session at its expiry is closed and marked expired; so is one that isn't stored.
             Dim expired = Connect("old")
