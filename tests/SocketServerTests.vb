@@ -44,11 +44,12 @@ Public Class SocketServerTests
     Public Sub HandshakeSocketServerClosesAFailedClientAndAllAtStop()
         Dim server As New websocket(8097, Nothing)
         server.Start()
-        ' A request without the key header: the server closes that client and goes on.
+        ' A request without the key header: the server closes that client, drops it from its list and goes on.
         Dim client As New TcpClient("127.0.0.1", 8097) With {.ReceiveTimeout = 5000}
         Dim hello = Text.Encoding.ASCII.GetBytes("GET / HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf & vbCrLf)
         client.GetStream().Write(hello, 0, hello.Length)
         Assert.Equal(0, client.GetStream().Read(New Byte(0) {}, 0, 1))
+        Assert.Empty(websocket.connectedSockets)
 
         ' Two more connections in the list: Mono's accept with a receive size takes in one client only.
         Dim other As New TcpListener(Net.IPAddress.Loopback, 0)
