@@ -60,13 +60,13 @@ Public Class AxiaDestination
     Public Sub New(id As Integer, ByVal multicast As String, name As String, ougn As Integer, nchn As Integer, Optional ByVal buff? As Double = Nothing)
 
         Me.id = id
+        ' Runs before multicast, so a bracketed name in the constructor argument is kept.
+        Me.dstname = ""
         Me.multicast = multicast
         Me.name = name
         Me.ougn = ougn
         Me.nchn = nchn
         Me.buff = buff
-        ' Runs after multicast, so any bracketed name in the constructor argument is cleared.
-        Me.dstname = ""
     End Sub
 
     Public Overrides Function ToString() As String

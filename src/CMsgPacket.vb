@@ -230,6 +230,8 @@ Public Class CMsgPacket
             value = CType(value, Integer())
         ElseIf type = "m" Then
             value = CType(value, CMsgPacket)
+        ElseIf type = "q" Then
+            value = CLng(value)
         Else
             Throw New NotSupportedException($"No data type prefix on tag '{tag}'")
         End If
@@ -250,8 +252,8 @@ Public Class CMsgPacket
     End Function
 
     ''' <summary>
-    ''' Unsigned values go through the signed conversions, which throw OverflowException past the
-    ''' signed maximum; for example, UInt16 40000 throws.
+    ''' A UInt16 is written as its two bytes; the other unsigned values go through the signed
+    ''' conversions, which throw OverflowException past the signed maximum.
     ''' </summary>
     Friend Shared Sub WriteValue(bin As BinaryWriter, value As Object)
         If value Is Nothing Then
@@ -261,7 +263,7 @@ Public Class CMsgPacket
             bin.Write(Convert.ToByte(value))
         ElseIf TypeOf value Is UInt16 Then
             bin.Write(CByte(DataTypes.WordInt16))
-            WriteInt16(bin, Convert.ToInt16(value))
+            WriteInt16(bin, BitConverter.ToInt16(BitConverter.GetBytes(CUShort(value)), 0))
         ElseIf TypeOf value Is Int16 Then
             bin.Write(CByte(DataTypes.WordInt16))
             WriteInt16(bin, Convert.ToInt16(value))

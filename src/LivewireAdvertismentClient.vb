@@ -64,7 +64,7 @@ Public Class LivewireAdvertismentClient
                             SocketOptionName.ReuseAddress, True)
             mcastSocket.Bind(localEP)
 
-            Dim multicastOption As New Sockets.MulticastOption(IPAddress.Parse("239.192.255.3"), LocalIP)
+            Dim multicastOption As New Sockets.MulticastOption(multicastGroup, LocalIP)
 
             mcastSocket.SetSocketOption(SocketOptionLevel.IP,
               SocketOptionName.AddMembership,
@@ -85,7 +85,8 @@ Public Class LivewireAdvertismentClient
             ' The multicast listener runs at the lowest thread priority.
             ListenThread.Priority = Threading.ThreadPriority.Lowest
             ListenThread.IsBackground = True
-            ListenThread.Start()
+            ' Without port 4001 there is nothing to listen on.
+            If mcastSocket.IsBound Then ListenThread.Start()
 
         Catch ex As Exception
 
@@ -338,6 +339,7 @@ Public Class LivewireAdvertismentClient
                 ' an earlier round is not joined to this one.
                 If terminal.CachedSourceMessages.Count > 0 AndAlso (DateTime.UtcNow - terminal.CachedSourceMessagesChanged > TimeSpan.FromSeconds(10)) Then
                     terminal.CachedSourceMessages.Clear()
+                    terminal.ProcessCount = 0
                 End If
 
                 ' Find all sources
@@ -498,9 +500,13 @@ Public Class LivewireAdvertismentClient
     Private disposedValue As Boolean ' To detect redundant calls
 
     ''' <summary>
-    ''' Closes the port 4000 client and unhooks the lapse timer.
+    ''' Closes the port 4000 client and the multicast socket, which ends the listen thread, and
+    ''' stops the lapse timer.
     ''' </summary>
     Sub Close()
+        stop_receive = True
+        mcastSocket.Close()
+        _Timer_CheckTerminals.Stop()
 
 
         If _MulticastUdp IsNot Nothing Then
@@ -671,7 +677,7 @@ Public Class LivewireAdvertismentClient
         Dim mts As New CMsgPacket("WRIN")
 
         Dim ipbb = allocatedAddress.Address.GetAddressBytes
-        Dim portbb = BitConverter.GetBytes(Convert.ToInt16(allocatedAddress.Port))
+        Dim portbb = BitConverter.GetBytes(Convert.ToUInt16(allocatedAddress.Port))
         ' Eight zero bytes give 0, which is written to BUSY to release the source.
         Dim clearbuffer As Long = BitConverter.ToInt64(New Byte(7) {}, 0)
 

@@ -857,7 +857,7 @@ Public Class LivewireService
         If Not xmlpass Is Nothing Then
             xmlpass.InnerText = clipTime
         Else
-            xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("clipLevel", clipTime, xdoc))
+            xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("clipTime", clipTime, xdoc))
         End If
 
         xmlpass = xdoc.SelectSingleNode("/configuration/globalSettings/lowLevel")
@@ -1031,7 +1031,7 @@ Public Class LivewireService
         globalsettings.AppendChild(CreateSetting("sslCertPath", "", xdoc))
         globalsettings.AppendChild(CreateSetting("sslCertPass", "", xdoc))
         globalsettings.AppendChild(CreateSetting("syslogEnabled", "false", xdoc))
-        globalsettings.AppendChild(CreateSetting("syslogRemoteAddress", "514", xdoc))
+        globalsettings.AppendChild(CreateSetting("syslogRemoteAddress", "127.0.0.1", xdoc))
         globalsettings.AppendChild(CreateSetting("syslogRemotePort", "514", xdoc))
         globalsettings.AppendChild(CreateSetting("axiaBindAddress", "127.0.0.1", xdoc))
 
@@ -1075,8 +1075,8 @@ Public Class LivewireService
     Public Function ParseIpConfiguration(ByVal input As String) As SetConfiguration
         Dim config As New SetConfiguration()
 
-        ' Split the input string by spaces
-        Dim settings As String() = input.Split(" "c)
+        ' Split the input string by the spaces outside quoted values
+        Dim settings As String() = Text.RegularExpressions.Regex.Split(input, " (?=(?:[^""]*""[^""]*"")*[^""]*$)")
 
         For Each setting As String In settings
             If setting = "SET" Then Continue For
@@ -1169,7 +1169,7 @@ Public Class LivewireService
             Next
         Next
         If emailaddresses.Count > 0 Then
-            Dim EmailMessage = New EmailMessage(mailsettings.Server.server, mailsettings.Server.port, emailaddresses, mailsettings.Server.mailfrom, msgbody, subject)
+            Dim EmailMessage = New EmailMessage(mailsettings.Server.server, mailsettings.Server.port, emailaddresses, mailsettings.Server.mailfrom, msgbody, subject) With {.auth = mailsettings.Server.auth, .username = mailsettings.Server.user, .password = mailsettings.Server.pass}
             mailSend = New Thread(AddressOf SendEmailThread)
             mailSend.Start(EmailMessage)
         End If
@@ -1180,6 +1180,7 @@ Public Class LivewireService
 
         Try
             client.Connect(msg.server, CInt(msg.port))
+            If msg.auth Then client.Authenticate(msg.username, msg.password)
             client.Send(msg.msg)
             client.Disconnect(True)
         Catch ex As Exception

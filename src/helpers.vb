@@ -99,8 +99,7 @@ Public Class Helpers
         Try
             ' The server certificate is accepted only when there are no SSL policy errors.
             smtp.ServerCertificateValidationCallback = Function(se, cert, chain, sslerror) sslerror = Net.Security.SslPolicyErrors.None
-            ' Port 0 lets MailKit pick the default port for the chosen socket option.
-            smtp.Connect(email.server, 0, MailKit.Security.SecureSocketOptions.Auto)
+            smtp.Connect(email.server, CInt(email.port), MailKit.Security.SecureSocketOptions.Auto)
             smtp.Send(email.msg)
             smtp.Disconnect(True)
         Catch ex As Exception
@@ -397,17 +396,18 @@ Public Class Helpers
 
         Dim taglen As Integer = tag.Length
         Dim startpos As Integer = msg.IndexOf(tag)
-        If GetChar(msg, startpos + taglen + 1) = "=" Then
+        If startpos >= 0 AndAlso GetChar(msg, startpos + taglen + 1) = "=" Then
             Dim datastart As Integer = startpos + taglen + 1
             Dim datalen As Integer = 0
             Try
-                ' The loop does not stop at a delimiter. It counts every non-delimiter character
-                ' from the '=' to the end of the message. Example: tag "CMD" in "CMD=on" counts 3,
-                ' so Mid(msg, 5, 2) = "on".
+                ' The loop counts the characters from the '=' up to the first delimiter. Example:
+                ' tag "CMD" in "CMD=on,X=1" counts 3, so Mid(msg, 5, 2) = "on".
                 For i As Integer = startpos + taglen + 1 To msg.Length
                     If CObj(GetChar(msg, i)) IsNot Nothing Then
                         If i <= msg.Length And GetChar(msg, i) <> "," And GetChar(msg, i) <> " " And GetChar(msg, i) <> vbLf And GetChar(msg, i) <> vbCr Then
                             datalen += 1
+                        Else
+                            Exit For
                         End If
 
                     End If

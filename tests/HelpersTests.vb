@@ -15,6 +15,8 @@ Public Class HelpersTests
         ' A message without the tag has no number.
         Assert.Equal("", Helpers.get_num("GPI 12 hhlhh", "LVL ICH"))
         Assert.Equal("", Helpers.get_num("OK", "SRC"))
+        Assert.Equal("on", Helpers.GetSetState("CMD=on,MODE=1", "CMD"))
+        Assert.Equal("", Helpers.GetSetState("OK", "CMD"))
         Assert.Equal("1", Helpers.get_livewirenumber("239.192.0.1"))
         Assert.Equal("258", Helpers.get_livewirenumber("""239.192.1.2"""))
         Assert.Equal("0", Helpers.get_livewirenumber("255.255.255.255"))

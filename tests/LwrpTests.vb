@@ -86,9 +86,9 @@ Public Class LwrpTests
         service.UpdateGlobalMTROCH("MTR OCH 1 PEEK:-1:-2")
         Assert.Equal(-1, service.mtroch.Single().left)
 
-        Dim config = service.ParseIpConfiguration("SET IPCLK_ADDR:""10.0.0.1"" NIC_IPADDR:""127.0.0.1"" NIC_NAME:""lo"" PTP_DOM:4")
+        Dim config = service.ParseIpConfiguration("SET IPCLK_ADDR:""10.0.0.1"" NIC_IPADDR:""127.0.0.1"" NIC_NAME:""Local Area"" PTP_DOM:4")
         Assert.Equal("10.0.0.1", config.IPCLK_ADDR)
-        Assert.Equal("lo", config.NIC_NAME)
+        Assert.Equal("Local Area", config.NIC_NAME)
         Assert.Equal(4, config.PTP_DOM)
         Assert.Equal("127.0.0.1", service.AxiaBind)
     End Sub

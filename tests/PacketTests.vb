@@ -6,6 +6,7 @@ Public Class PacketTests
         ' A tag without a value, read past to the tags after it.
         msg.Values.Add("NONE", Nothing)
         msg.Values.Add("BUSY", 1234567890123L)
+        msg.Values.Add("PORT", CUShort(40000))
         Dim packet As New RUDPPacket(3, 0, 2, 7, 42, 0, 0, 0, msg.ToBytes())
 
         Dim read As New RUDPPacket(packet.ToBytes())
@@ -16,6 +17,7 @@ Public Class PacketTests
         Assert.Equal(-2, back.Values("dINIP"))
         Assert.Equal("Node", back.Values("sNAME"))
         Assert.Equal(1234567890123L, back.Values("qBUSY"))
+        Assert.Equal(CUShort(40000), back.Values("wPORT"))
         Dim term = CType(back.Values("mTERM"), CMsgPacket)
         Assert.Equal(77, Convert.ToInt32(term.Values("wHWID")))
         Assert.Equal(New Byte() {65, 66}, term.Values("bvATRN"))

@@ -114,8 +114,11 @@ Public Class ServiceTests
             Assert.True(WaitFor(Function() smtp.ReceivedEmailCount = 2))
             Assert.All(smtp.ReceivedEmail, Sub(mail) Assert.Equal(2, mail.ToAddresses.Length))
             Assert.Contains(smtp.ReceivedEmail, Function(mail) mail.Data.Contains("Grace Period Enabled - Period Remaining - 30 Days"))
+            ' A test mail through the mail server's port; with that server gone, its failure text.
+            Dim testMail = New EmailSettings With {.Server = New EmailServerSettings With {.server = "127.0.0.1", .port = "2525", .mailfrom = "s@example.com"}}
+            Assert.Equal("Email Sent Succesfully", Helpers.TestEmail(testMail, service.mailGroups.Single()))
             smtp.Dispose()
-            Assert.NotEqual("Email Sent Succesfully", Helpers.TestEmail(New EmailSettings With {.Server = New EmailServerSettings With {.server = "127.0.0.1", .mailfrom = "s@example.com"}}, service.mailGroups.Single()))
+            Assert.NotEqual("Email Sent Succesfully", Helpers.TestEmail(testMail, service.mailGroups.Single()))
             Assert.Equal(1, service.db.GetCollection(Of lwuser)("users").Find(Function(u) u.Username.Equals("admin")).Count())
 
             Assert.True(WaitFor(Function() service.gpilist.Count = 1 AndAlso service.srclist.Count = 1))
@@ -207,6 +210,64 @@ Public Class ServiceTests
         Finally
             Try : service.StopService() : Catch : End Try
             device.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MailNoticesSignInWithTheMailUser()
+        ' A mail server that signs in anyone over AUTH PLAIN and keeps each line it reads.
+        Dim lines As New List(Of String)
+        Dim mailServer As New TcpListener(IPAddress.Loopback, 2526)
+        mailServer.Start()
+        Dim serve As New Thread(Sub()
+                                    Try
+                                        Do
+                                            Using client = mailServer.AcceptTcpClient()
+                                                Dim reader As New StreamReader(client.GetStream())
+                                                Dim writer As New StreamWriter(client.GetStream()) With {.AutoFlush = True, .NewLine = vbCrLf}
+                                                writer.WriteLine("220 test")
+                                                Dim line = reader.ReadLine()
+                                                Do Until line Is Nothing OrElse line = "QUIT"
+                                                    SyncLock lines
+                                                        lines.Add(line)
+                                                    End SyncLock
+                                                    If line.StartsWith("EHLO") Then
+                                                        writer.WriteLine("250-test" & vbCrLf & "250 AUTH PLAIN")
+                                                    ElseIf line.StartsWith("AUTH") Then
+                                                        writer.WriteLine("235 ok")
+                                                    ElseIf line = "DATA" Then
+                                                        writer.WriteLine("354 go")
+                                                        Do Until reader.ReadLine() = "."
+                                                        Loop
+                                                        writer.WriteLine("250 ok")
+                                                    Else
+                                                        writer.WriteLine("250 ok")
+                                                    End If
+                                                    line = reader.ReadLine()
+                                                Loop
+                                                writer.WriteLine("221 bye")
+                                            End Using
+                                        Loop
+                                    Catch ex As Exception
+                                    End Try
+                                End Sub) With {.IsBackground = True}
+        serve.Start()
+        File.WriteAllText(Path.Combine(Base, "Settings.xml"),
+            "<configuration><globalSettings><password>x</password><webPort>80</webPort><clipLevel>-50</clipLevel><clipTime>1000</clipTime><lowLevel>-800</lowLevel><lowTime>1000</lowTime>" &
+            "<mailServer>127.0.0.1</mailServer><mailPort>2526</mailPort><mailAuth>True</mailAuth><mailUser>mailer</mailUser><mailPass>secret</mailPass><mailFrom>service@example.com</mailFrom>" &
+            "<mailGroups><mailGroup><name>ops</name><guid>g1</guid><addresss><address>a@example.com</address></addresss></mailGroup></mailGroups></globalSettings></configuration>")
+        Dim service As New StartableService
+        service.StartService("/delaystart=0")
+        Try
+            Dim signIn = "AUTH PLAIN " & Convert.ToBase64String(Encoding.ASCII.GetBytes(vbNullChar & "mailer" & vbNullChar & "secret"))
+            Assert.True(WaitFor(Function()
+                                    SyncLock lines
+                                        Return lines.Contains(signIn) AndAlso lines.IndexOf(signIn) < lines.IndexOf("DATA")
+                                    End SyncLock
+                                End Function))
+        Finally
+            service.StopService()
+            mailServer.Stop()
         End Try
     End Sub
 
