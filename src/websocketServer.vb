@@ -227,7 +227,13 @@ Public Class websocketServer
 
         Try
             While True
-                Dim client As New websocketControl(listener.AcceptTcpClient(), tcpconnection)
+                Dim accepted As TcpClient = listener.AcceptTcpClient()
+                ' A client that fails to start is closed; the others are still accepted.
+                Try
+                    Dim client As New websocketControl(accepted, tcpconnection)
+                Catch ex As Exception
+                    accepted.Close()
+                End Try
             End While
         Catch ex As Exception
             RaiseEvent RaiseFailure(port)

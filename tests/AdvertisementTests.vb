@@ -41,18 +41,15 @@ Public Class AdvertisementTests
 
     <Fact>
     Public Sub FullAdvertisementAfterALostPacketUpdatesTheTerminal()
-        ' Port 4001 is held by another program: the client starts without its listener.
-        Using holder As New UdpClient(New IPEndPoint(IPAddress.Any, 4001))
-            Dim client As New LivewireAdvertismentClient(LivewireAdvertismentClient.DefaultMulticastGroup, IPAddress.Any)
-            Try
-                ' A round that lost one of its two sources, then a whole round after the 10 seconds.
-                client.ProcessFullAdvertisment(CMsgPacket.GetCMsg(FullAdvertisement(99, 1).ToBytes()), "127.0.0.1")
-                client.Terminals(99).CachedSourceMessagesChanged = DateTime.UtcNow.AddSeconds(-11)
-                client.ProcessFullAdvertisment(CMsgPacket.GetCMsg(FullAdvertisement(99, 1, 2).ToBytes()), "127.0.0.1")
-                Assert.Equal(2, client.Terminals(99).Sources.Count)
-            Finally
-                client.Dispose()
-            End Try
-        End Using
+        Dim client As New LivewireAdvertismentClient(LivewireAdvertismentClient.DefaultMulticastGroup, IPAddress.Loopback)
+        Try
+            ' A round that lost one of its two sources, then a whole round after the 10 seconds.
+            client.ProcessFullAdvertisment(CMsgPacket.GetCMsg(FullAdvertisement(99, 1).ToBytes()), "127.0.0.1")
+            client.Terminals(99).CachedSourceMessagesChanged = DateTime.UtcNow.AddSeconds(-11)
+            client.ProcessFullAdvertisment(CMsgPacket.GetCMsg(FullAdvertisement(99, 1, 2).ToBytes()), "127.0.0.1")
+            Assert.Equal(2, client.Terminals(99).Sources.Count)
+        Finally
+            client.Dispose()
+        End Try
     End Sub
 End Class

@@ -8,6 +8,18 @@ Public Class SocketServerTests
         Dim server As New websocketServer(8096, Nothing)
         Dim listener As New Thread(AddressOf server.Listen) With {.IsBackground = True}
         listener.Start()
+        ' A client whose address is still listed fails to start: it is closed, and the server goes on.
+        websocketControl.AllConnectedClients.Add("127.0.0.1:50123", Nothing)
+        Dim stale As New TcpClient(New Net.IPEndPoint(Net.IPAddress.Loopback, 50123)) With {.ReceiveTimeout = 5000}
+        Assert.True(ServiceTests.WaitFor(Function()
+                                             Try
+                                                 stale.Connect("127.0.0.1", 8096)
+                                                 Return True
+                                             Catch ex As Exception
+                                                 Return False
+                                             End Try
+                                         End Function))
+        Assert.Equal(0, stale.GetStream().Read(New Byte(0) {}, 0, 1))
         Dim browsers As New List(Of ClientWebSocket)
         For n As Integer = 1 To 2
             Assert.True(ServiceTests.WaitFor(Function()
