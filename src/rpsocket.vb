@@ -733,6 +733,24 @@ Public Class websocket
         ' Non-ASCII payload bytes decode as '?'.
         Return Encoding.ASCII.GetString(buffer, dataIndex, dataLength)
     End Function
+    ''' <summary>
+    ''' A websocket text frame of message in UTF-8, unmasked as a server sends it.
+    ''' </summary>
+    Public Shared Function TextFrame(message As String) As Byte()
+        Dim payload As Byte() = Encoding.UTF8.GetBytes(message)
+        Dim frame As New List(Of Byte) From {&H81}
+        If payload.Length < 126 Then
+            frame.Add(CByte(payload.Length))
+        ElseIf payload.Length <= UInt16.MaxValue Then
+            frame.Add(126)
+            frame.AddRange(BitConverter.GetBytes(CUShort(payload.Length)).Reverse())
+        Else
+            frame.Add(127)
+            frame.AddRange(BitConverter.GetBytes(CLng(payload.Length)).Reverse())
+        End If
+        frame.AddRange(payload)
+        Return frame.ToArray()
+    End Function
 
 
 End Class

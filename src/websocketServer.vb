@@ -115,7 +115,7 @@ Public Class websocketControl
         Try
             SyncLock _client.GetStream
                 Dim stream As NetworkStream = _client.GetStream
-                Dim data As Byte() = TextFrame(message)
+                Dim data As Byte() = websocket.TextFrame(message)
                 If _client.Connected Then
                     stream.Write(data, 0, data.Length)
                     stream.Flush()
@@ -125,24 +125,6 @@ Public Class websocketControl
 
         End Try
     End Sub
-    ''' <summary>
-    ''' A websocket text frame of message in UTF-8, unmasked as a server sends it.
-    ''' </summary>
-    Public Shared Function TextFrame(message As String) As Byte()
-        Dim payload As Byte() = Encoding.UTF8.GetBytes(message)
-        Dim frame As New List(Of Byte) From {&H81}
-        If payload.Length < 126 Then
-            frame.Add(CByte(payload.Length))
-        ElseIf payload.Length <= UInt16.MaxValue Then
-            frame.Add(126)
-            frame.AddRange(BitConverter.GetBytes(CUShort(payload.Length)).Reverse())
-        Else
-            frame.Add(127)
-            frame.AddRange(BitConverter.GetBytes(CLng(payload.Length)).Reverse())
-        End If
-        frame.AddRange(payload)
-        Return frame.ToArray()
-    End Function
     Public Sub purgeConnected4010Client()
         Dim i As Integer
         For i = 0 To AllConnectedClientList.Count - 1
@@ -180,14 +162,14 @@ Public Class websocketControl
                 If subclass <> "" And thisconnect.GetType.GetProperty(subclass) IsNot Nothing Then
                     If CBool(thisconnect.GetType.GetProperty(subclass).GetValue(thisconnect)) Then
                         Dim clientstream As NetworkStream = thisconnect._client.GetStream
-                        Dim data As Byte() = TextFrame(msg)
+                        Dim data As Byte() = websocket.TextFrame(msg)
                         clientstream.Write(data, 0, data.Length)
                         clientstream.Flush()
                     End If
                 Else
                     If thisconnect._client.Connected Then
                         Dim clientstream As NetworkStream = thisconnect._client.GetStream
-                        Dim data As Byte() = TextFrame(msg)
+                        Dim data As Byte() = websocket.TextFrame(msg)
                         clientstream.Write(data, 0, data.Length)
                         clientstream.Flush()
                     End If

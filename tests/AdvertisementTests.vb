@@ -6,11 +6,11 @@ Public Class AdvertisementTests
     ''' <summary>
     ''' A full advertisement of terminal hardwareId, two sources in all, holding the given ones.
     ''' </summary>
-    Private Shared Function FullAdvertisement(hardwareId As Integer, ParamArray sources As Integer()) As CMsgPacket
-        Dim terminal As New CMsgPacket("TERM", New Object(,) {{"dADVV", 1}, {"wHWID", hardwareId}, {"wNUMS", 2}, {"dINIP", Common.EncodeIp(IPAddress.Loopback)}, {"wUDPC", 4000}, {"bvATRN", Encoding.ASCII.GetBytes("Node B")}})
+    Friend Shared Function FullAdvertisement(hardwareId As Integer, ParamArray sources As Integer()) As CMsgPacket
+        Dim terminal As New CMsgPacket("TERM", New Object(,) {{"dADVV", 1}, {"wHWID", hardwareId}, {"wNUMS", 2}, {"dINIP", Common.EncodeIp(IPAddress.Loopback)}, {"wUDPC", 4000}, {"bvATRN", Encoding.ASCII.GetBytes("Node A")}})
         Dim advert As New CMsgPacket("NEST", New Object(,) {{"bADVT", 1}, {"mTERM", terminal}})
         For Each n In sources
-            advert.Values.Add("S00" & n, New CMsgPacket("SRC" & n, New Object(,) {{"dPSID", n}, {"dFSID", Common.EncodeIp(IPAddress.Parse("239.192.0." & n))}, {"dBSID", 0}, {"bvPSNM", Encoding.ASCII.GetBytes("Line " & n)}, {"bFAST", 1}}))
+            advert.Values.Add("S00" & n, New CMsgPacket("SRC" & n, New Object(,) {{"dPSID", n}, {"dFSID", Common.EncodeIp(IPAddress.Parse("239.192.0." & n))}, {"dBSID", 0}, {"bvPSNM", Encoding.ASCII.GetBytes("Mic " & n)}, {"bFAST", 1}}))
         Next
         Return advert
     End Function

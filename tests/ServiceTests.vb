@@ -189,10 +189,7 @@ Public Class ServiceTests
             Assert.False(File.Exists(Path.Combine(Base, "fillfiles", "x.wav")))
 
             ' A full advertisement of a terminal with two sources, sent to the unicast port.
-            Dim source = Function(n As Integer) New CMsgPacket("SRC" & n, New Object(,) {{"dPSID", n}, {"dFSID", Common.EncodeIp(IPAddress.Parse("239.192.0." & n))}, {"dBSID", 0}, {"bvPSNM", Encoding.ASCII.GetBytes("Mic " & n)}, {"bFAST", 1}})
-            Dim terminal As New CMsgPacket("TERM", New Object(,) {{"dADVV", 1}, {"wHWID", 77}, {"wNUMS", 2}, {"dINIP", Common.EncodeIp(IPAddress.Loopback)}, {"wUDPC", 4000}, {"bvATRN", Encoding.ASCII.GetBytes("Node A")}})
-            Dim advert As New CMsgPacket("NEST", New Object(,) {{"bADVT", 1}, {"mTERM", terminal}, {"mS001", source(1)}, {"mS002", source(2)}})
-            Dim packet = New RUDPPacket(3, 0, 2, 7, 1, 0, 0, 0, advert.ToBytes()).ToBytes()
+            Dim packet = New RUDPPacket(3, 0, 2, 7, 1, 0, 0, 0, AdvertisementTests.FullAdvertisement(77, 1, 2).ToBytes()).ToBytes()
             Using udp As New UdpClient()
                 udp.Send(packet, packet.Length, "127.0.0.1", 4000)
             End Using

@@ -22,16 +22,9 @@ Public Class SocketServerTests
         Assert.Equal(0, stale.GetStream().Read(New Byte(0) {}, 0, 1))
         Dim browsers As New List(Of ClientWebSocket)
         For n As Integer = 1 To 2
-            Assert.True(ServiceTests.WaitFor(Function()
-                                                 Try
-                                                     Dim browser As New ClientWebSocket
-                                                     browser.ConnectAsync(New Uri("ws://127.0.0.1:8096/"), CancellationToken.None).Wait()
-                                                     browsers.Add(browser)
-                                                     Return True
-                                                 Catch ex As Exception
-                                                     Return False
-                                                 End Try
-                                             End Function))
+            Dim browser As New ClientWebSocket
+            browser.ConnectAsync(New Uri("ws://127.0.0.1:8096/"), CancellationToken.None).Wait()
+            browsers.Add(browser)
         Next
         Dim controls = websocketControl.AllConnectedClientList.ToList()
         controls(0).SendMessage("Studio Ä")
