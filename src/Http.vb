@@ -35,19 +35,19 @@ Public Class Http
     Event DeletePlayer(guid As String)
     Event SaveSettings()
     Public EPLicence As Licence
-    <JsonIgnore> Public sortingoptions As LivewireService
+    <JsonIgnore> Public service As LivewireService
 
     Public axiagpio As AxiaGPIO
     Public advd As LivewireAdvertismentClient
     Private ReadOnly myExitEvent As New ManualResetEvent(False)
-    Public Sub New(site As String, logger As log4net.ILog, port As Integer, ByRef sorting As LivewireService, ByRef axiagpio As AxiaGPIO, advd As LivewireAdvertismentClient, Optional debug As Boolean = False)
+    Public Sub New(site As String, logger As log4net.ILog, port As Integer, ByRef service As LivewireService, ByRef axiagpio As AxiaGPIO, advd As LivewireAdvertismentClient, Optional debug As Boolean = False)
         Me.site = site
         Me.advd = advd
         Me.isLicenced = True
         Me.debug = debug
         Me.port = port
         Me.logger = logger
-        sortingoptions = sorting
+        Me.service = service
         Me.axiagpio = axiagpio
     End Sub
 
@@ -134,7 +134,7 @@ Public Class Http
         liveServer.Start()
 
         settings.db = db
-        settings.axiabind = sortingoptions.AxiaBind
+        settings.axiabind = service.AxiaBind
         listenServer = New WebSocketSharp.Server.WebSocketServer(settings.webservport)
         listenServer.AddWebSocketService(Of rpsocket)("/", Function() New rpsocket(settings, EPLicence))
         listenServer.Start()
@@ -171,7 +171,7 @@ Public Class Http
 
                 ' Queue the connection in our MicroThreadPool to be processed.
 
-                myPool.EnqueueTask(Function() ProcessRequest(Math.Min(System.Threading.Interlocked.Increment(id), id - 1), newConn, header))
+                myPool.EnqueueTask(Function() ProcessRequest(Interlocked.Increment(id) - 1, newConn, header))
 
             Catch ex As SocketException
 
@@ -228,10 +228,6 @@ Public Class Http
         End While
         Return data
     End Function
-    Private Shared Function InlineAssignHelper(Of T)(ByRef target As T, value As T) As T
-        target = value
-        Return value
-    End Function
     Public Sub parseRequest(inputStream As Stream, header As HttpHeader)
         Dim tokens = streamReadLine(inputStream).Split(" "c)
         If tokens.Length <> 3 Then
@@ -243,8 +239,8 @@ Public Class Http
     End Sub
 
     Public Sub readHeaders(inputStream As Stream, header As HttpHeader)
-        Dim line As String = Nothing
-        While InlineAssignHelper(line, streamReadLine(inputStream)) IsNot Nothing
+        Dim line As String = streamReadLine(inputStream)
+        While line IsNot Nothing
             If line.Equals("") Then
                 Exit While
             End If
@@ -260,6 +256,7 @@ Public Class Http
             Loop
             Dim value = line.Substring(pos, line.Length - pos)
             header.httpHeaders(name) = value
+            line = streamReadLine(inputStream)
         End While
     End Sub
     Private Function HandlePostRequest(sr As StreamReader, sw As StreamWriter, br As BinaryReader, bw As BinaryWriter, id As Integer, header As HttpHeader, inputStream As Stream) As Object
@@ -270,7 +267,7 @@ Public Class Http
         If header.httpHeaders.ContainsKey("Content-Length") Then
             content_len = Convert.ToInt32(header.httpHeaders("Content-Length"))
 
-            Dim buf = New [Byte](buf_size - 1) {}
+            Dim buf = New Byte(buf_size - 1) {}
             Dim to_read = content_len
             While to_read > 0
                 Console.WriteLine("starting Read, to_read={0}", to_read)
@@ -319,7 +316,7 @@ Public Class Http
                             logger.Info("Invalid Licence")
                         Else
                             Dim cmd As JArray = JsonConvert.DeserializeObject(data)
-                            sortingoptions.UpdateAxia(TryCast(cmd(1), JValue).Value & vbNewLine)
+                            service.UpdateAxia(TryCast(cmd(1), JValue).Value & vbNewLine)
                             Me.writeSuccess(sw)
                             logger.Info("HTTP Update ActionGPIOCMD - " & JsonConvert.SerializeObject(cmd))
                         End If
@@ -330,7 +327,7 @@ Public Class Http
                             sw.Flush()
                             logger.Info("Invalid Licence")
                         Else
-                            sortingoptions.UpdateAxia(data.Replace("command=", "").Replace("+", " ") & vbNewLine)
+                            service.UpdateAxia(data.Replace("command=", "").Replace("+", " ") & vbNewLine)
                             Me.writeSuccess(sw)
                         End If
                     ElseIf header.http_url.Equals("/getgpicount") Then
@@ -528,7 +525,7 @@ Public Class Http
     End Sub
     Private Function HandleGetRequest(sr As StreamReader, sw As StreamWriter, br As BinaryReader, bw As BinaryWriter, id As Integer, header As HttpHeader) As Boolean
 
-        Dim sex As String = header.http_url
+        Dim url As String = header.http_url
         If My.Settings.homepage_auth = True Then
             If header.httpHeaders.ContainsKey("Authorization") Then
                 If Not CheckAuth(header.httpHeaders("Authorization")) Then
@@ -541,32 +538,30 @@ Public Class Http
             End If
         End If
 
-        If sex.StartsWith("/keepalive") Then
-            Dim r2 As String() = Split(sex, "?", , CompareMethod.Text)
-        ElseIf sex.StartsWith("/getlwrpstats") Then
-            sendHttpString(sw, JsonConvert.SerializeObject(sortingoptions.LWRPStatsServer.GlobalLWRPStatistics))
+        If url.StartsWith("/keepalive") Then
+        ElseIf url.StartsWith("/getlwrpstats") Then
+            sendHttpString(sw, JsonConvert.SerializeObject(service.LWRPStatsServer.GlobalLWRPStatistics))
 
-        ElseIf sex.Equals("/gpio") Then
+        ElseIf url.Equals("/gpio") Then
             Dim outline As JArray = New JArray
-            outline.Add(New JObject(New JProperty("GPO", JsonConvert.SerializeObject(sortingoptions.gpolist).ToString)))
-            outline.Add(New JObject(New JProperty("GPI", JsonConvert.SerializeObject(sortingoptions.gpilist).ToString)))
+            outline.Add(New JObject(New JProperty("GPO", JsonConvert.SerializeObject(service.gpolist).ToString)))
+            outline.Add(New JObject(New JProperty("GPI", JsonConvert.SerializeObject(service.gpilist).ToString)))
             sendHttpString(sw, outline.ToString, "text")
-        ElseIf sex.StartsWith("/getlwrpdata") Then
+        ElseIf url.StartsWith("/getlwrpdata") Then
             Dim outline As JArray = New JArray
 
-            outline.Add(New JObject(New JProperty("gpo", JsonConvert.SerializeObject(sortingoptions.gpolist).ToString)))
-            outline.Add(New JObject(New JProperty("gpi", JsonConvert.SerializeObject(sortingoptions.gpilist).ToString)))
-            outline.Add(New JObject(New JProperty("src", JsonConvert.SerializeObject(sortingoptions.srclist).ToString)))
-            outline.Add(New JObject(New JProperty("dst", JsonConvert.SerializeObject(sortingoptions.dstlist).ToString)))
+            outline.Add(New JObject(New JProperty("gpo", JsonConvert.SerializeObject(service.gpolist).ToString)))
+            outline.Add(New JObject(New JProperty("gpi", JsonConvert.SerializeObject(service.gpilist).ToString)))
+            outline.Add(New JObject(New JProperty("src", JsonConvert.SerializeObject(service.srclist).ToString)))
+            outline.Add(New JObject(New JProperty("dst", JsonConvert.SerializeObject(service.dstlist).ToString)))
             sendHttpString(sw, outline.ToString)
-        ElseIf sex.StartsWith("/licence") Then
+        ElseIf url.StartsWith("/licence") Then
             writeSuccess(sw)
             sw.WriteLine(buildJsonArray_licence())
-            Dim r As String() = Split(sex, "?", , CompareMethod.Text)
 
-        ElseIf sex.Contains("/serial=") Then
+        ElseIf url.Contains("/serial=") Then
 
-        ElseIf sex.Contains("/advertise") Then
+        ElseIf url.Contains("/advertise") Then
             Dim retval As JArray = New JArray
             Try
                 For Each t As KeyValuePair(Of Integer, LivewireTerminal) In advd.Terminals
@@ -584,17 +579,16 @@ Public Class Http
             Catch ex As Exception
                 Exit Function
             End Try
-        ElseIf sex.StartsWith("/licence") Then
+        ElseIf url.StartsWith("/licence") Then
             writeSuccess(sw)
             sw.WriteLine(buildJsonArray_licence())
-            Dim r As String() = Split(sex, "?", , CompareMethod.Text)
-        ElseIf sex.StartsWith("/getsources") Then
+        ElseIf url.StartsWith("/getsources") Then
             writeSuccess(sw)
             sw.WriteLine(buildJsonArray_deviceadvdsrc(CheckAuth(header.httpHeaders("Authorization"))))
 
-        ElseIf sex.Contains("/getaudiofile?src=") Then
-            sex = sex.Replace("/getaudiofile?src=", "").Replace("guid=", "")
-            Dim vals As String() = sex.Split("&"c)
+        ElseIf url.Contains("/getaudiofile?src=") Then
+            url = url.Replace("/getaudiofile?src=", "").Replace("guid=", "")
+            Dim vals As String() = url.Split("&"c)
             vals(0) = System.Uri.UnescapeDataString(vals(0))
             Dim audioPath As String = AppDomain.CurrentDomain.BaseDirectory() & "\" & vals(2).Replace("type=", "") & "\" & vals(0)
             If IsPathInsideFolder(AppDomain.CurrentDomain.BaseDirectory(), audioPath) Then
@@ -602,11 +596,11 @@ Public Class Http
             Else
                 writeFailure(sw)
             End If
-        ElseIf sex.Contains("/getsettingsfile") Then
+        ElseIf url.Contains("/getsettingsfile") Then
             sendSettingsFile(br, AppDomain.CurrentDomain.BaseDirectory() & "\" & "settings.xml", bw, sw, False, "text/xml")
-        ElseIf sex.Contains("/getaudiofiledump?src=") Then
-            sex = sex.Replace("/getaudiofile?src=", "").Replace("guid=", "")
-            Dim vals As String() = sex.Split("&"c)
+        ElseIf url.Contains("/getaudiofiledump?src=") Then
+            url = url.Replace("/getaudiofile?src=", "").Replace("guid=", "")
+            Dim vals As String() = url.Split("&"c)
             vals(0) = System.Uri.UnescapeDataString(vals(0))
             Dim html As String = "<html><body>" & vbCrLf
 
@@ -618,24 +612,24 @@ Public Class Http
             html += "<audio controls><source src=""" & "http://" + GetIPv4Address() + ":" + WebUtility.HtmlEncode(vals(3).Replace("socket=", "")) + "/" & "getaudiofile?src=" & WebUtility.HtmlEncode(vals(0).Replace("/getaudiofiledump?src=", "")) & "&guid=" & "''&type=DumpFiles"" type=""audio/mpeg"">Your browser does not support the audio element.</audio>"
             html += vbCrLf & "</body></html>"
             sendHttpString(sw, html)
-        ElseIf sex.Equals("/getlogs") Then
+        ElseIf url.Equals("/getlogs") Then
             writeSuccess(sw)
             sw.WriteLine(buildJsonArray_Logs())
 
-        ElseIf sex.Equals("/getsettings") Then
+        ElseIf url.Equals("/getsettings") Then
             writeSuccess(sw)
             sw.WriteLine(buildJsonArray_settings())
 
-        ElseIf sex.Contains("/favicon.ico") Then
+        ElseIf url.Contains("/favicon.ico") Then
             sendBinaryFile(br, AppDomain.CurrentDomain.BaseDirectory() & "\www\favicon.ico", bw, sw, False, "image/x-icon")
 
-        ElseIf sex.Equals("/") Then
+        ElseIf url.Equals("/") Then
             sendHttpFile(sw, sr, AppDomain.CurrentDomain.BaseDirectory() & "\www\index.html", "text")
         Else
 
-            Dim pathstchettttt As String() = sex.Split("/"c)
+            Dim pathParts As String() = url.Split("/"c)
 
-            Dim files = SearchForFiles(AppDomain.CurrentDomain.BaseDirectory(), {pathstchettttt(pathstchettttt.Count - 1)})
+            Dim files = SearchForFiles(AppDomain.CurrentDomain.BaseDirectory(), {pathParts(pathParts.Count - 1)})
 
             If files.Count <> 0 Then
                 sendHttpFile(sw, sr, files(0), GetFileType(files(0)))
@@ -694,42 +688,42 @@ Public Class Http
 
     Private Function buildJsonArray_settings() As String
         Dim retval As JArray = New JArray
-        If sortingoptions IsNot Nothing Then
-            If sortingoptions.lvloch IsNot Nothing Then
-                sortingoptions.lvloch.Sort(Function(x, y) x.id.CompareTo(y.id))
+        If service IsNot Nothing Then
+            If service.lvloch IsNot Nothing Then
+                service.lvloch.Sort(Function(x, y) x.id.CompareTo(y.id))
             End If
-            If sortingoptions.lvlich IsNot Nothing Then
-                sortingoptions.lvlich.Sort(Function(x, y) x.id.CompareTo(y.id))
+            If service.lvlich IsNot Nothing Then
+                service.lvlich.Sort(Function(x, y) x.id.CompareTo(y.id))
             End If
-            If sortingoptions.mtroch IsNot Nothing Then
-                sortingoptions.mtroch.Sort(Function(x, y) x.id.CompareTo(y.id))
+            If service.mtroch IsNot Nothing Then
+                service.mtroch.Sort(Function(x, y) x.id.CompareTo(y.id))
             End If
-            If sortingoptions.mtrich IsNot Nothing Then
-                sortingoptions.mtrich.Sort(Function(x, y) x.id.CompareTo(y.id))
+            If service.mtrich IsNot Nothing Then
+                service.mtrich.Sort(Function(x, y) x.id.CompareTo(y.id))
             End If
-            If sortingoptions.gpolist IsNot Nothing Then
-                sortingoptions.gpolist.Sort(Function(x, y) x.id.CompareTo(y.id))
+            If service.gpolist IsNot Nothing Then
+                service.gpolist.Sort(Function(x, y) x.id.CompareTo(y.id))
             End If
-            If sortingoptions.gpilist IsNot Nothing Then
-                sortingoptions.gpilist.Sort(Function(x, y) x.id.CompareTo(y.id))
+            If service.gpilist IsNot Nothing Then
+                service.gpilist.Sort(Function(x, y) x.id.CompareTo(y.id))
             End If
-            If sortingoptions.srclist IsNot Nothing Then
-                sortingoptions.srclist.Sort(Function(x, y) x.id.CompareTo(y.id))
+            If service.srclist IsNot Nothing Then
+                service.srclist.Sort(Function(x, y) x.id.CompareTo(y.id))
             End If
-            If sortingoptions.dstlist IsNot Nothing Then
-                sortingoptions.dstlist.Sort(Function(x, y) x.id.CompareTo(y.id))
+            If service.dstlist IsNot Nothing Then
+                service.dstlist.Sort(Function(x, y) x.id.CompareTo(y.id))
             End If
-            retval.Add(New JObject(New JProperty("gpo", If(sortingoptions.gpolist IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.gpolist).ToString, "nogpo"))))
-            retval.Add(New JObject(New JProperty("gpi", If(sortingoptions.gpilist IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.gpilist).ToString, "nogpi"))))
-            retval.Add(New JObject(New JProperty("src", If(sortingoptions.srclist IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.srclist).ToString, "nosrc"))))
-            retval.Add(New JObject(New JProperty("dst", If(sortingoptions.dstlist IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.dstlist).ToString, "nodst"))))
-            retval.Add(New JObject(New JProperty("lvlich", If(sortingoptions.lvlich IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.lvlich).ToString, "nolvlich"))))
-            retval.Add(New JObject(New JProperty("lvloch", If(sortingoptions.lvloch IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.lvloch).ToString, "nolvloch"))))
-            retval.Add(New JObject(New JProperty("mtrich", If(sortingoptions.mtrich IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.mtrich).ToString, "nomtrich"))))
-            retval.Add(New JObject(New JProperty("mtroch", If(sortingoptions.mtroch IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.mtroch).ToString, "nomtroch"))))
+            retval.Add(New JObject(New JProperty("gpo", If(service.gpolist IsNot Nothing, JsonConvert.SerializeObject(service.gpolist).ToString, "nogpo"))))
+            retval.Add(New JObject(New JProperty("gpi", If(service.gpilist IsNot Nothing, JsonConvert.SerializeObject(service.gpilist).ToString, "nogpi"))))
+            retval.Add(New JObject(New JProperty("src", If(service.srclist IsNot Nothing, JsonConvert.SerializeObject(service.srclist).ToString, "nosrc"))))
+            retval.Add(New JObject(New JProperty("dst", If(service.dstlist IsNot Nothing, JsonConvert.SerializeObject(service.dstlist).ToString, "nodst"))))
+            retval.Add(New JObject(New JProperty("lvlich", If(service.lvlich IsNot Nothing, JsonConvert.SerializeObject(service.lvlich).ToString, "nolvlich"))))
+            retval.Add(New JObject(New JProperty("lvloch", If(service.lvloch IsNot Nothing, JsonConvert.SerializeObject(service.lvloch).ToString, "nolvloch"))))
+            retval.Add(New JObject(New JProperty("mtrich", If(service.mtrich IsNot Nothing, JsonConvert.SerializeObject(service.mtrich).ToString, "nomtrich"))))
+            retval.Add(New JObject(New JProperty("mtroch", If(service.mtroch IsNot Nothing, JsonConvert.SerializeObject(service.mtroch).ToString, "nomtroch"))))
 
-            retval.Add(New JObject(New JProperty("setconfig", If(sortingoptions.setConfig IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.setConfig).ToString, "nomtroch"))))
-            retval.Add(New JObject(New JProperty("ver", If(sortingoptions.AxiaGpioObj IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.AxiaGpioObj).ToString, "nover"))))
+            retval.Add(New JObject(New JProperty("setconfig", If(service.setConfig IsNot Nothing, JsonConvert.SerializeObject(service.setConfig).ToString, "nomtroch"))))
+            retval.Add(New JObject(New JProperty("ver", If(service.AxiaGpioObj IsNot Nothing, JsonConvert.SerializeObject(service.AxiaGpioObj).ToString, "nover"))))
         End If
         retval.Add(New JObject(New JProperty("webSocketPort", Me.websocketport)))
         retval.Add(New JObject(New JProperty("fileVersion", System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString())))
