@@ -113,7 +113,6 @@ Public Class LivewireService
 
     Public Sub enableUDPAppender(host As String, Optional port As String = "514")
         disableUDPAppender()
-        udpAppender = Nothing
         udpAppender = Logger4net.CreateUDPAppender("DelayLogger", host, port)
         If IsNothing(udpAppender) Then
             logger.Debug("Unable to Resolve DNS Name")
@@ -210,11 +209,10 @@ Public Class LivewireService
     Private _serviceWatcherGpio As ServiceWatcher
 
     Protected Overrides Sub OnStart(ByVal args() As String)
-        Dim isService As Boolean = True
 
         If Not args Is Nothing AndAlso args.Count > 0 Then
             For i As Integer = 0 To args.Count - 1
-                If isService = args(i).Contains("delaystart") Then
+                If args(i).Contains("delaystart") Then
                     Thread.Sleep(CInt(args(i).Replace("/delaystart=", "")))
                 End If
             Next
@@ -244,9 +242,8 @@ Public Class LivewireService
     End Sub
 
     Private Sub ServiceStatusChanged(ByVal serviceName As String, ByVal newStatus As ServiceProcess.ServiceControllerStatus)
-        Dim jarray As New Newtonsoft.Json.Linq.JArray
-        Dim intarray = Http.GetServiceStatusAsJson()
-        Dim jw = JsonConvert.SerializeObject(New With {.axiaServices = JsonConvert.SerializeObject(intarray)})
+        Dim statuses = Http.GetServiceStatusAsJson()
+        Dim jw = JsonConvert.SerializeObject(New With {.axiaServices = JsonConvert.SerializeObject(statuses)})
         If Not http Is Nothing Then
             http.BroadcastMessage(jw & vbCrLf)
         End If
@@ -549,16 +546,15 @@ Public Class LivewireService
 
     Public Sub UpdateGlobalLVLICH(ByVal msg As String)
         Try
-            Dim id As String = ""
-            id = helpers.get_num(msg, "LVL ICH")
+            Dim id As String = helpers.get_num(msg, "LVL ICH")
             id = Left(id, id.IndexOf("."))
 
             Dim res = lvlich.Find(Function(x) x.id = CInt(id))
 
             If Not res Is Nothing Then
 
-                Dim i = "LVL ICH " & CInt(id) & "."
-                Dim LR = Mid(msg, i.Length + 1, 1)
+                Dim prefix = "LVL ICH " & CInt(id) & "."
+                Dim LR = Mid(msg, prefix.Length + 1, 1)
                 Dim value = helpers.get_num(msg, "LVL ICH " & id & "." & LR)
 
                 If LR = "L" Then
@@ -578,8 +574,8 @@ Public Class LivewireService
             Else
                 Dim _resp As New AxiaLVLICH(id)
 
-                Dim i = "LVL ICH " & CInt(id) & "."
-                Dim LR = Mid(msg, i.Length + 1, 1)
+                Dim prefix = "LVL ICH " & CInt(id) & "."
+                Dim LR = Mid(msg, prefix.Length + 1, 1)
                 Dim value = helpers.get_num(msg, "LVL ICH " & id & "." & LR)
 
                 If LR = "L" Then
@@ -604,16 +600,15 @@ Public Class LivewireService
 
     Public Sub UpdateGlobalLVLOCH(ByVal msg As String)
         Try
-            Dim id As String = ""
-            id = helpers.get_num(msg, "LVL OCH")
+            Dim id As String = helpers.get_num(msg, "LVL OCH")
             id = Left(id, id.IndexOf("."))
 
             Dim res = lvloch.Find(Function(x) x.id = CInt(id))
 
             If Not res Is Nothing Then
 
-                Dim i = "LVL OCH " & CInt(id) & "."
-                Dim LR = Mid(msg, i.Length + 1, 1)
+                Dim prefix = "LVL OCH " & CInt(id) & "."
+                Dim LR = Mid(msg, prefix.Length + 1, 1)
                 Dim value = helpers.get_num(msg, "LVL OCH " & id & "." & LR)
                 If LR = "L" Then
                     If value.Contains("LOW") Then
@@ -631,8 +626,8 @@ Public Class LivewireService
             Else
                 Dim _resp As New AxiaLVLOCH(id)
 
-                Dim i = "LVL OCH " & CInt(id) & "."
-                Dim LR = Mid(msg, i.Length + 1, 1)
+                Dim prefix = "LVL OCH " & CInt(id) & "."
+                Dim LR = Mid(msg, prefix.Length + 1, 1)
                 Dim value = helpers.get_num(msg, "LVL OCH " & id & "." & LR)
                 If LR = "L" Then
                     If value.Contains("LOW") Then
@@ -655,8 +650,7 @@ Public Class LivewireService
 
     Public Sub UpdateGlobalMTRICH(ByVal msg As String)
         Try
-            Dim id As String = ""
-            id = helpers.get_num(msg, "MTR ICH")
+            Dim id As String = helpers.get_num(msg, "MTR ICH")
             Dim res = mtrich.Find(Function(x) x.id = CInt(id))
             Dim PeakMeter As String = msg.Split(New String() {"PEEK:"}, StringSplitOptions.None)(1).Trim()
             Dim Values As String() = PeakMeter.Split(":")
@@ -680,8 +674,7 @@ Public Class LivewireService
 
     Public Sub UpdateGlobalMTROCH(ByVal msg As String)
         Try
-            Dim id As String = ""
-            id = helpers.get_num(msg, "MTR OCH")
+            Dim id As String = helpers.get_num(msg, "MTR OCH")
             Dim res = mtroch.Find(Function(x) x.id = CInt(id))
             Dim PeakMeter As String = msg.Split(New String() {"PEEK:"}, StringSplitOptions.None)(1).Trim()
             Dim Values As String() = PeakMeter.Split(":")
@@ -732,22 +725,20 @@ Public Class LivewireService
 
             Dim res = dstlist.Find(Function(x) x.id = CInt(id))
             If Not res Is Nothing Then
-                Dim dsti = res
-                Dim input As String = address
                 Dim pattern As String = "(\d{1,3}\.\d{1,3}\.\d{1,3}\.\d{1,3})\<(.*?)\>"
-                Dim addrMatch As Match = Regex.Match(input, pattern)
+                Dim addrMatch As Match = Regex.Match(address, pattern)
 
                 If addrMatch.Success Then
                     Dim ipText As String = addrMatch.Groups(1).Value
                     Dim name2 As String = addrMatch.Groups(2).Value
 
                     If IPAddress.TryParse(ipText, Nothing) Then
-                        dsti.multicast = ipText
-                        dsti.dstname = name2
+                        res.multicast = ipText
+                        res.dstname = name2
                     End If
                 Else
-                    dsti.multicast = address
-                    dsti.dstname = ""
+                    res.multicast = address
+                    res.dstname = ""
 
                 End If
 
@@ -784,8 +775,6 @@ Public Class LivewireService
         Try
 
             msg = msg.Replace("GPO ", "")
-            Dim id As String = Left(msg, msg.IndexOf(" "))
-            Dim pins As String = Right(msg, 5)
             UpdateGlobalGPO(msg)
 
         Catch ex As Exception
@@ -839,37 +828,37 @@ Public Class LivewireService
             xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("webPortInterface", WebPortInterface, xdoc))
         End If
 
-        Dim xmlpass As XmlNode = xdoc.SelectSingleNode("/configuration/globalSettings/password")
-        If Not xmlpass Is Nothing Then
-            xmlpass.InnerText = EPLicence.loginpassword
+        settingNode = xdoc.SelectSingleNode("/configuration/globalSettings/password")
+        If Not settingNode Is Nothing Then
+            settingNode.InnerText = EPLicence.loginpassword
         Else
             xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("password", EPLicence.loginpassword, xdoc))
         End If
 
-        xmlpass = xdoc.SelectSingleNode("/configuration/globalSettings/clipLevel")
-        If Not xmlpass Is Nothing Then
-            xmlpass.InnerText = clipLevel
+        settingNode = xdoc.SelectSingleNode("/configuration/globalSettings/clipLevel")
+        If Not settingNode Is Nothing Then
+            settingNode.InnerText = clipLevel
         Else
             xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("clipLevel", clipLevel, xdoc))
         End If
 
-        xmlpass = xdoc.SelectSingleNode("/configuration/globalSettings/clipTime")
-        If Not xmlpass Is Nothing Then
-            xmlpass.InnerText = clipTime
+        settingNode = xdoc.SelectSingleNode("/configuration/globalSettings/clipTime")
+        If Not settingNode Is Nothing Then
+            settingNode.InnerText = clipTime
         Else
             xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("clipTime", clipTime, xdoc))
         End If
 
-        xmlpass = xdoc.SelectSingleNode("/configuration/globalSettings/lowLevel")
-        If Not xmlpass Is Nothing Then
-            xmlpass.InnerText = lowLevel
+        settingNode = xdoc.SelectSingleNode("/configuration/globalSettings/lowLevel")
+        If Not settingNode Is Nothing Then
+            settingNode.InnerText = lowLevel
         Else
             xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("lowLevel", lowLevel, xdoc))
         End If
 
-        xmlpass = xdoc.SelectSingleNode("/configuration/globalSettings/lowTime")
-        If Not xmlpass Is Nothing Then
-            xmlpass.InnerText = lowTime
+        settingNode = xdoc.SelectSingleNode("/configuration/globalSettings/lowTime")
+        If Not settingNode Is Nothing Then
+            settingNode.InnerText = lowTime
         Else
             xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("lowTime", lowTime, xdoc))
         End If
@@ -895,30 +884,30 @@ Public Class LivewireService
             xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("mailPort", mailsettings.Server.port, xdoc))
         End If
 
-        xmlpass = xdoc.SelectSingleNode("/configuration/globalSettings/mailAuth")
-        If Not xmlpass Is Nothing Then
-            xmlpass.InnerText = mailsettings.Server.auth
+        settingNode = xdoc.SelectSingleNode("/configuration/globalSettings/mailAuth")
+        If Not settingNode Is Nothing Then
+            settingNode.InnerText = mailsettings.Server.auth
         Else
             xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("mailAuth", mailsettings.Server.auth, xdoc))
         End If
 
-        xmlpass = xdoc.SelectSingleNode("/configuration/globalSettings/mailUser")
-        If Not xmlpass Is Nothing Then
-            xmlpass.InnerText = mailsettings.Server.user
+        settingNode = xdoc.SelectSingleNode("/configuration/globalSettings/mailUser")
+        If Not settingNode Is Nothing Then
+            settingNode.InnerText = mailsettings.Server.user
         Else
             xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("mailUser", mailsettings.Server.user, xdoc))
         End If
 
-        xmlpass = xdoc.SelectSingleNode("/configuration/globalSettings/mailPass")
-        If Not xmlpass Is Nothing Then
-            xmlpass.InnerText = mailsettings.Server.pass
+        settingNode = xdoc.SelectSingleNode("/configuration/globalSettings/mailPass")
+        If Not settingNode Is Nothing Then
+            settingNode.InnerText = mailsettings.Server.pass
         Else
             xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("mailPass", mailsettings.Server.pass, xdoc))
         End If
 
-        xmlpass = xdoc.SelectSingleNode("/configuration/globalSettings/mailFrom")
-        If Not xmlpass Is Nothing Then
-            xmlpass.InnerText = mailsettings.Server.mailfrom
+        settingNode = xdoc.SelectSingleNode("/configuration/globalSettings/mailFrom")
+        If Not settingNode Is Nothing Then
+            settingNode.InnerText = mailsettings.Server.mailfrom
         Else
             xdoc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("mailFrom", mailsettings.Server.mailfrom, xdoc))
         End If
@@ -981,9 +970,9 @@ Public Class LivewireService
 
 
         Dim nodelist As XmlNodeList = xdoc.SelectNodes("configuration/globalSettings/mailGroups/mailGroup")
-        Dim tmain = xdoc.SelectSingleNode("configuration/globalSettings/mailGroups")
+        Dim mailGroupsNode = xdoc.SelectSingleNode("configuration/globalSettings/mailGroups")
         For i As Integer = 0 To nodelist.Count - 1
-            tmain.RemoveChild(nodelist(i))
+            mailGroupsNode.RemoveChild(nodelist(i))
         Next
 
         For i As Integer = 0 To mailGroups.Count - 1
@@ -996,7 +985,7 @@ Public Class LivewireService
                 tAddresses.AppendChild(CreateSetting("address", mailGroups(i).address(i2), xdoc))
             Next
             tMailGroup.AppendChild(tAddresses)
-            tmain.AppendChild(tMailGroup)
+            mailGroupsNode.AppendChild(tMailGroup)
         Next
 
         xdoc.Save(My.Application.Info.DirectoryPath & "\Settings.xml")
@@ -1195,7 +1184,6 @@ Public Class LivewireService
         Try
             Dim logPath As String = My.Application.Info.DirectoryPath & "\logs"
 
-            Dim dtimecheck = DateAndTime.Now
             'Start with the top directory
 
             Dim topdirectory As String() = System.IO.Directory.GetDirectories(logPath)
@@ -1349,7 +1337,7 @@ Public Class LivewireService
 
 
         AxiaGpioObj = New AxiaGPIO(axiagpio)
-        advd = New LivewireAdvertismentClient(IPAddress.Parse("239.192.255.3"), IPAddress.Any)
+        advd = New LivewireAdvertismentClient(LivewireAdvertismentClient.DefaultMulticastGroup, IPAddress.Any)
 
         sslcert = TryLoadCert()
         If sslcert Is Nothing Then useSSL = False
@@ -1385,12 +1373,12 @@ Public Class LivewireService
             Try
                 Dim colcert As LiteDB.LiteCollection(Of sslcertificates) = db.GetCollection(Of sslcertificates)("sslcertificates")
                 colcert.EnsureIndex(Function(x) x._guid)
-                Dim findadmin As sslcertificates = colcert.FindOne(Function(x) x._guid.Equals(sslCertPath))
-                If Not IsNothing(findadmin) Then
-                    Dim filepath = System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "cert", findadmin.Filename)
-                    clientCertificate = New X509Certificate2(filepath, PasswordHash.Decode(findadmin.Password))
-                    findadmin.isActive = True
-                    colcert.Update(findadmin)
+                Dim storedCert As sslcertificates = colcert.FindOne(Function(x) x._guid.Equals(sslCertPath))
+                If Not IsNothing(storedCert) Then
+                    Dim filepath = System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "cert", storedCert.Filename)
+                    clientCertificate = New X509Certificate2(filepath, PasswordHash.Decode(storedCert.Password))
+                    storedCert.isActive = True
+                    colcert.Update(storedCert)
                 End If
                 Return clientCertificate
             Catch
