@@ -20,7 +20,7 @@ Public Class CMsgPacket
         QWordInt64 = &H9
     End Enum
     Private Shared ReadOnly SPECIALTAG1 As String = Encoding.Default.GetString(New Byte() {255, 255, 255, 255}) ' indicates NULL
-    Private Shared ReadOnly SPECIALTAG2 As String = Encoding.Default.GetString(New Byte() {255, 255, 255, 254}) ' indicates START of a list
+    Friend Shared ReadOnly SPECIALTAG2 As String = Encoding.Default.GetString(New Byte() {255, 255, 255, 254}) ' indicates START of a list
     Public ReadOnly Values As New Dictionary(Of String, Object)()
     ''' <summary>
     ''' Each prefix is indexed by its DataTypes value, so this order must match the enum; for
@@ -133,7 +133,7 @@ Public Class CMsgPacket
             If dataType < TypePrefix.Length Then
                 tagName = $"{TypePrefix(dataType)}{tagName}"
             Else
-                tagName = $"{"?"}{tagName}"
+                tagName = $"?{tagName}"
             End If
 
             ' Steps back so ReadValue can read again the type byte it dispatches on; this needs a
@@ -239,7 +239,6 @@ Public Class CMsgPacket
     End Sub
     Public Sub AddTags(values As Object(,))
         For i = 0 To values.GetLength(0) - 1
-            Dim value As Object = values(i, 0)
             AddTag(Convert.ToString(values(i, 0)), values(i, 1))
         Next
     End Sub
@@ -259,7 +258,7 @@ Public Class CMsgPacket
         If value Is Nothing Then
             bin.Write(CByte(DataTypes.None))
         ElseIf TypeOf value Is Byte Then
-            bin.Write(CByte(DataTypes.[Byte]))
+            bin.Write(CByte(DataTypes.Byte))
             bin.Write(Convert.ToByte(value))
         ElseIf TypeOf value Is UInt16 Then
             bin.Write(CByte(DataTypes.WordInt16))
@@ -301,7 +300,7 @@ Public Class CMsgPacket
             WriteInt16(bin, len)
             bin.Write(temp)
         Else
-            Throw New NotSupportedException(String.[Format]("Data type '{0}' not known", value.[GetType]()))
+            Throw New NotSupportedException(String.Format("Data type '{0}' not known", value.GetType()))
         End If
     End Sub
 

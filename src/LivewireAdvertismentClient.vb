@@ -18,7 +18,7 @@ Public Class LivewireAdvertismentClient
 
 
     Public _LocalIP As IPAddress
-    Public _NodeUdp As UDPCLient
+    Public _NodeUdp As UdpClient
 
 
     Public Event SourceListChanged As EventHandler
@@ -318,8 +318,8 @@ Public Class LivewireAdvertismentClient
 
         Dim nterminal As CMsgPacket = cMsg.Values.Item("mTERM")
         Dim dadvv As Integer = Convert.ToInt32(nterminal.Values.Item("dADVV"))    'advertisement version
-        Dim wadvi As Integer = Convert.ToInt32(nterminal.Values.Item("wHWID"))   'hardware id
-        Dim wadvi1 As Short = Convert.ToInt16(nterminal.Values.Item("wNUMS"))   'number of sources
+        Dim hardwareId As Integer = Convert.ToInt32(nterminal.Values.Item("wHWID"))   'hardware id
+        Dim numberOfSources As Short = Convert.ToInt16(nterminal.Values.Item("wNUMS"))   'number of sources
         Dim IP_address As IPAddress = Common.GetIp(Convert.ToInt32(nterminal.Values.Item("dINIP")))
         Dim wudpc As Short = Convert.ToInt16(nterminal.Values.Item("wUDPC"))   'udp port
         Dim terminalName As String = Common.GetString(nterminal.Values.Item("bvATRN"))
@@ -327,12 +327,12 @@ Public Class LivewireAdvertismentClient
         SyncLock _TerminalsSync
             Try
 
-                If _Terminals.TryGetValue(wadvi, terminal) Then
+                If _Terminals.TryGetValue(hardwareId, terminal) Then
                     terminal.UpdateLastContact()
 
                 Else
-                    terminal = New LivewireTerminal(wadvi, 0, IP_address, wudpc, terminalName, wadvi1, locklist)
-                    _Terminals.Add(wadvi, terminal)
+                    terminal = New LivewireTerminal(hardwareId, 0, IP_address, wudpc, terminalName, numberOfSources, locklist)
+                    _Terminals.Add(hardwareId, terminal)
                 End If
 
                 ' Cached source entries older than 10 seconds are dropped, so a partial set from
@@ -347,11 +347,11 @@ Public Class LivewireAdvertismentClient
                     If kvPair.Key.StartsWith("mS") Then
                         Dim sourceMsg As CMsgPacket = DirectCast(kvPair.Value, CMsgPacket)
                         Dim primarySourceId As Integer = Convert.ToInt32(sourceMsg.Values("dPSID"))
-                        Dim fadvs As IPAddress = Common.GetIp(Convert.ToInt32(sourceMsg.Values("dFSID")))
+                        Dim sourceAddress As IPAddress = Common.GetIp(Convert.ToInt32(sourceMsg.Values("dFSID")))
                         terminal.ProcessCount += 1
 
-                        If Not terminal.CachedSourceMessages.ContainsKey(fadvs) Then
-                            terminal.CachedSourceMessages.Add(fadvs, sourceMsg)
+                        If Not terminal.CachedSourceMessages.ContainsKey(sourceAddress) Then
+                            terminal.CachedSourceMessages.Add(sourceAddress, sourceMsg)
                             terminal.CachedSourceMessagesChanged = DateTime.UtcNow
                         End If
 
@@ -362,11 +362,11 @@ Public Class LivewireAdvertismentClient
                 ' updated once the source entries counted so far equal wNUMS. Until then the cache
                 ' is kept and Exit Sub leaves the SyncLock, which releases the lock. The counter
                 ' counts every entry received, including ones already cached.
-                If terminal.ProcessCount <> wadvi1 Then
+                If terminal.ProcessCount <> numberOfSources Then
                     Exit Sub
                 End If
 
-                terminal.Update(dadvv, IP_address, wudpc, terminalName, wadvi1)
+                terminal.Update(dadvv, IP_address, wudpc, terminalName, numberOfSources)
                 ' The keys are copied with ToList so sources can be removed while iterating. Any
                 ' source not in this round's cache is removed.
                 terminal.Sources.Keys.ToList.ForEach(Sub(addr)
@@ -382,7 +382,7 @@ Public Class LivewireAdvertismentClient
                     Dim sourceName As String = Common.GetString(sourceMsg.Values("bvPSNM"))
                     Dim fast As Byte = Convert.ToByte(sourceMsg.Values("bFAST"))
                     Dim source_multicast_addr As IPAddress = Common.GetIp(CInt(sourceMsg.Values("dFSID")))
-                    Dim fadvs As IPAddress = Common.GetIp(CInt(sourceMsg.Values("dBSID")))
+                    Dim backfeedAddress As IPAddress = Common.GetIp(CInt(sourceMsg.Values("dBSID")))
 
                     Dim source As LivewireSource = Nothing
 
@@ -390,11 +390,11 @@ Public Class LivewireAdvertismentClient
                     If terminal.Sources.TryGetValue(source_multicast_addr, source) Then
                         If source.HasChanged(dadvv) Then
                             ' A source counts as locked when its address is in locklist.
-                            source.Update(dadvv, sourceName, fast, source_multicast_addr, fadvs, checkLockStatus(source_multicast_addr, locklist))
+                            source.Update(dadvv, sourceName, fast, source_multicast_addr, backfeedAddress, checkLockStatus(source_multicast_addr, locklist))
                             terminalChanged = True
                         End If
                     Else
-                        terminal.CreateSource(sourceName, fast, source_multicast_addr, fadvs, locklist)
+                        terminal.CreateSource(sourceName, fast, source_multicast_addr, backfeedAddress, locklist)
 
                         terminalChanged = True
                     End If
@@ -430,11 +430,11 @@ Public Class LivewireAdvertismentClient
     Public Sub ProcessShortAdvertisment(cMsg As CMsgPacket, sender As String)
         Dim wterm As CMsgPacket = cMsg.Values("mTERM")
         Dim terminal As LivewireTerminal = Nothing
-        Dim wadvi As Integer = Convert.ToInt32(wterm.Values("wHWID"))
+        Dim hardwareId As Integer = Convert.ToInt32(wterm.Values("wHWID"))
 
         ' A known terminal only has its contact time refreshed. An unknown one is asked for a full
         ' advertisement to its own IP and UDP port.
-        If _Terminals.TryGetValue(wadvi, terminal) Then
+        If _Terminals.TryGetValue(hardwareId, terminal) Then
             terminal.UpdateLastContact()
             Return
         End If
@@ -448,10 +448,10 @@ Public Class LivewireAdvertismentClient
 
         Dim wterm As CMsgPacket = cMsg.Values("mTERM")
         Dim terminal As LivewireTerminal = Nothing
-        Dim wadvi0 As Integer = Convert.ToInt32(wterm.Values("wHWID"))
+        Dim hardwareId As Integer = Convert.ToInt32(wterm.Values("wHWID"))
 
         SyncLock _TerminalsSync
-            If _Terminals.TryGetValue(wadvi0, terminal) Then
+            If _Terminals.TryGetValue(hardwareId, terminal) Then
                 ' We should update all sources under this terminal
                 For Each entry As KeyValuePair(Of String, Object) In cMsg.Values
                     If entry.Key.StartsWith("mS") Then
@@ -687,7 +687,7 @@ Public Class LivewireAdvertismentClient
         mts.Values.Add("PSID", psid)
         mts.Values.Add("BUSY", clearbuffer)
         cmsg.Values.Add("S001", mts)
-        cmsg.Values.Add(System.Text.Encoding.Default.GetString(New Byte() {255, 255, 255, 254}), setbuffer)
+        cmsg.Values.Add(CMsgPacket.SPECIALTAG2, setbuffer)
         SendMsg(cmsg, New IPEndPoint(nodeAddress, 4000))
 
     End Sub
