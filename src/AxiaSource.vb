@@ -13,10 +13,10 @@ Public Class AxiaSource
         Set
             _multicast = Value
             Dim split() As String = Value.Split(".")
-            Dim successfullyConverted As Integer
+            Dim secondOctet As Integer
             If split.Length > 1 Then
-                If Int32.TryParse(split(1), successfullyConverted) Then
-                    If successfullyConverted = 193 Then
+                If Int32.TryParse(split(1), secondOctet) Then
+                    If secondOctet = 193 Then
                         isBackfeed = True
                     Else
                         isBackfeed = False

@@ -17,7 +17,7 @@ Public Class Common
         axia2 = axianum Mod 256
         axia1 = axianum \ 256
         Dim globalId As Integer
-        globalId = Val(axia1)
+        globalId = axia1
         Return Net.IPAddress.Parse("239.192." & CStr(globalId) & "." & CStr(axia2))
     End Function
     Public Shared Function EncodeIp(ByVal ip As Net.IPAddress) As Int32

@@ -216,7 +216,7 @@ Public Class LWRPStatsServer
                     ' If a line has fewer than 8 values, or a value is not a number or is too
                     ' large for its type, an exception is thrown and this whole poll is dropped.
                     Dim rowData As New LivewireStatistics.RowData With {
-                    .RowIndex = Integer.Parse(rowCounter + 1),
+                    .RowIndex = rowCounter + 1,
                     .TxPkts = Integer.Parse(TxPkts(rowCounter)),
                     .TxErr = Integer.Parse(TxErr(rowCounter)),
                     .RxPkts = Integer.Parse(RxPkts(rowCounter)),
@@ -230,7 +230,7 @@ Public Class LWRPStatsServer
                 ' Channel number is rowCounter + 9, so this block produces channels 9 to 16.
                 For rowCounter As Integer = 0 To 7
                     Dim rowData As New LivewireStatistics.RowData With {
-                    .RowIndex = Integer.Parse(rowCounter + 9),
+                    .RowIndex = rowCounter + 9,
                     .TxPkts = Integer.Parse(TxPktsV2(rowCounter)),
                     .TxErr = Integer.Parse(TxErrV2(rowCounter)),
                     .RxPkts = Integer.Parse(RxPktsV2(rowCounter)),
@@ -244,7 +244,7 @@ Public Class LWRPStatsServer
                 ' Channel number is rowCounter + 17, so this block produces channels 17 to 24.
                 For rowCounter As Integer = 0 To 7
                     Dim rowData As New LivewireStatistics.RowData With {
-                .RowIndex = Integer.Parse(rowCounter + 17),
+                .RowIndex = rowCounter + 17,
                 .TxPkts = Integer.Parse(TxPktsV3(rowCounter)),
                 .TxErr = Integer.Parse(TxErrV3(rowCounter)),
                 .RxPkts = Integer.Parse(RxPktsV3(rowCounter)),

@@ -114,14 +114,14 @@ Public Class MultipartFormDataParser
 
 			' Determine the start and length of the file data within the original byte array, from
 			' the place of this part's own header lines
-			Dim partStart As Integer = IndexOfCrlfCrlf(data, encoding.GetBytes(section.Substring(0, section.IndexOf(vbCrLf & vbCrLf))))
+			Dim partStart As Integer = IndexOfBytes(data, encoding.GetBytes(section.Substring(0, section.IndexOf(vbCrLf & vbCrLf))))
 			If partStart < 0 Then Return
-			Dim headerEnd As Integer = IndexOfCrlfCrlf(data, New Byte() {13, 10, 13, 10}, partStart)
+			Dim headerEnd As Integer = IndexOfBytes(data, New Byte() {13, 10, 13, 10}, partStart)
 			If headerEnd < 0 Then Return
 			Dim startOfFileData As Integer = headerEnd + 4
 			' The end marker is CR LF followed by the two '-' bytes of the next delimiter. For example,
 			' a blank line at 100 and a marker at 154 give data from 104 and 50 copied bytes.
-			Dim endOfFileData As Integer = IndexOfCrlfCrlf(data, New Byte() {13, 10, 45, 45}, startOfFileData)
+			Dim endOfFileData As Integer = IndexOfBytes(data, New Byte() {13, 10, 45, 45}, startOfFileData)
 			If endOfFileData < startOfFileData OrElse endOfFileData > data.Length Then Return
 
 			' Extract file data as byte array
@@ -134,12 +134,12 @@ Public Class MultipartFormDataParser
 	End Sub
 
 
-	Public Function IndexOfCrlfCrlf(data As Byte(), crlf As Byte(), Optional start As Integer = 0) As Integer
+	Public Function IndexOfBytes(data As Byte(), pattern As Byte(), Optional start As Integer = 0) As Integer
 		' The upper limit keeps i + j inside data; data shorter than the pattern returns -1.
-		For i As Integer = start To data.Length - crlf.Length
+		For i As Integer = start To data.Length - pattern.Length
 			Dim match As Boolean = True
-			For j As Integer = 0 To crlf.Length - 1
-				If data(i + j) <> crlf(j) Then
+			For j As Integer = 0 To pattern.Length - 1
+				If data(i + j) <> pattern(j) Then
 					match = False
 					Exit For
 				End If

@@ -432,7 +432,6 @@ Public Class Helpers
             Dim req As New Security.Cryptography.X509Certificates.CertificateRequest("cn=" + host, rsa, Security.Cryptography.HashAlgorithmName.SHA256, Security.Cryptography.RSASignaturePadding.Pkcs1)
             Dim now = DateTimeOffset.Now
             Dim after = now.AddYears(1)
-            Dim bytes = BitConverter.GetBytes(DateTime.Now.Ticks)
             Dim cert = req.CreateSelfSigned(now, after)
             cert.FriendlyName = "BroadcastDelayService Self-Signed Certificate"
             Return cert

@@ -302,7 +302,7 @@ Public Class rpsocket
 
     End Sub
     Public Sub RemoveSoundCardReciever()
-        If _wavein Is Nothing = False Then
+        If Not _wavein Is Nothing Then
             mixer.RemoveAllMixerInputs()
             RemoveHandler _wavein.DataAvailable, AddressOf RecieveSoundCardBytes
             _wavein.StopRecording()

@@ -86,11 +86,10 @@ Public Class websocketControl
                     Dim swk As String = websocket.AcceptKey(vl)
 
                     'this is the response header for the handshake
-                    Dim lf As String = ChrW(13) & ChrW(10)
-                    Dim message As String = "HTTP/1.1 101 Switching Protocols" & lf _
-            & "Upgrade: websocket" & lf _
-            & "Connection: Upgrade" & lf _
-            & "Sec-WebSocket-Accept: " & swk & lf & lf
+                    Dim message As String = "HTTP/1.1 101 Switching Protocols" & vbCrLf _
+            & "Upgrade: websocket" & vbCrLf _
+            & "Connection: Upgrade" & vbCrLf _
+            & "Sec-WebSocket-Accept: " & swk & vbCrLf & vbCrLf
 
                     'convert the message into bytes and send them to the browser for the handshake.
                     Dim y() As Byte = Encoding.UTF8.GetBytes(message)
@@ -224,7 +223,6 @@ Public Class websocketServer
         listener?.Stop()
     End Sub
     Public Sub StopListening()
-        listener.Stop()
         listener.Stop()
         listener.Server.Close()
         listener = Nothing
