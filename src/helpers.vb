@@ -115,14 +115,14 @@ Public Class Helpers
         ' Any failure, such as a missing element, yields "".
         Try
 
-            Dim _h As New HtmlAgilityPack.HtmlDocument
-            _h.Load(Http.GetEmbeddedResource(".views.notification.html"))
-            _h.GetElementbyId("playername").InnerHtml = playername & " " & mode
-            _h.GetElementbyId("notification").InnerHtml = mode
-            _h.GetElementbyId("tablebody")
+            Dim page As New HtmlAgilityPack.HtmlDocument
+            page.Load(Http.GetEmbeddedResource(".views.notification.html"))
+            page.GetElementbyId("playername").InnerHtml = playername & " " & mode
+            page.GetElementbyId("notification").InnerHtml = mode
+            page.GetElementbyId("tablebody")
             ' The link points at this host on the websocket port.
-            _h.GetElementbyId("playerlink").SetAttributeValue("href", "http://" & Helpers.GetIPv4Address & ":" & websocket.ToString)
-            Return _h.DocumentNode.OuterHtml
+            page.GetElementbyId("playerlink").SetAttributeValue("href", "http://" & Helpers.GetIPv4Address & ":" & websocket.ToString)
+            Return page.DocumentNode.OuterHtml
         Catch ex As Exception
 
         End Try
@@ -348,9 +348,9 @@ Public Class Helpers
     Public Shared Function GetIPv4Address() As String
         GetIPv4Address = String.Empty
         ' Keeps the last IPv4 address in the host list; returns "" when there is none.
-        For Each _IPA As System.Net.IPAddress In System.Net.Dns.GetHostEntry(System.Net.Dns.GetHostName()).AddressList
-            If _IPA.AddressFamily = Net.Sockets.AddressFamily.InterNetwork Then
-                GetIPv4Address = _IPA.ToString
+        For Each address As System.Net.IPAddress In System.Net.Dns.GetHostEntry(System.Net.Dns.GetHostName()).AddressList
+            If address.AddressFamily = Net.Sockets.AddressFamily.InterNetwork Then
+                GetIPv4Address = address.ToString
             End If
         Next
     End Function

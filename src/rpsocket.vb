@@ -221,14 +221,14 @@ Public Class rpsocket
         logger.Info("AddMcastReciever started.")
         eraseBuffers()
         RemoveSoundCardReciever()
-        Dim vad = GetAddress(source)
-        logger.Info($"Received {vad.Count} addresses for source '{source}'.")
+        Dim addresses = GetAddress(source)
+        logger.Info($"Received {addresses.Count} addresses for source '{source}'.")
         mixer.RemoveAllMixerInputs()
 
-        For i As Integer = 0 To vad.Count - 1
-            If IsValidIPAddress(vad(i)) Then
-                logger.Info($"Adding mixer input for address: {vad(i)}.")
-                Dim mixerstream = New RTPStream(vad(i), settings.axiabind)
+        For i As Integer = 0 To addresses.Count - 1
+            If IsValidIPAddress(addresses(i)) Then
+                logger.Info($"Adding mixer input for address: {addresses(i)}.")
+                Dim mixerstream = New RTPStream(addresses(i), settings.axiabind)
                 mixer.AddMixerInput(mixerstream)
                 If i = 0 Then
                     ' Only the first address drives Encode. The other streams feed the mixer but
@@ -237,10 +237,10 @@ Public Class rpsocket
                     AddHandler mixerstream.DataReceived2, Sub(ByVal length As Integer)
                                                               Encode(length)
                                                           End Sub
-                    logger.Info($"DataReceived2 handler added for address: {vad(i)}.")
+                    logger.Info($"DataReceived2 handler added for address: {addresses(i)}.")
                 End If
             Else
-                logger.Warn($"Invalid IP address skipped: {vad(i)}.")
+                logger.Warn($"Invalid IP address skipped: {addresses(i)}.")
             End If
         Next
 
